@@ -296,6 +296,62 @@ Public Class DispensingTests
         End Try
     End Sub
 
+    <Theory>
+    <InlineData(0)>
+    <InlineData(1)>
+    Public Sub CurveProgramPassesItsPointsAndStopsAtCurveEnd(Mode As Integer)
+        Dim Head = NewHead(TableMode.XYZ, {0, 1, 2},
+            "Init Vel:100",
+            "Move X:0 Y:0 Z:0 Speed:200",
+            "Curve X:5 Y:5",
+            "Curve X:10 Y:2",
+            "Curve_End X:15 Y:10 Speed:50 Mode:" & Mode,
+            "Delay Delay:100",
+            "End WaitPos:0")
+        Try
+            Dim Block = 454524 + Head.iDMC * 100
+            Assert.True(Head.Run(New CCDPosition, New XYPosition, True, False))
+            Dim Seen As New List(Of (Double, Double)), AtDelay As (Double, Double)? = Nothing
+            Dim sw = Stopwatch.StartNew()
+            While Head.Busy AndAlso sw.ElapsedMilliseconds < 15000
+                Seen.Add((Head.AxisX.Position, Head.AxisY.Position))
+                If PLC.SaveBase.ReadInt32(Block + 54) = 5 Then AtDelay = (Math.Round(Head.AxisX.Position, 2), Math.Round(Head.AxisY.Position, 2))
+                Thread.Sleep(1)
+            End While
+            Assert.Equal(DJ_ALM.正常, Head.ALM_Code)
+            For Each p In {(105.0, 55.0), (110.0, 52.0)}
+                Assert.Contains(Seen, Function(s) Math.Abs(s.Item1 - p.Item1) < 0.5 AndAlso Math.Abs(s.Item2 - p.Item2) < 0.5)
+            Next
+            Assert.Equal((115.0, 60.0), AtDelay)
+        Finally
+            Remove(Head)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ClearingBusyStopsTheHeadShortOfTheLinesEnd()
+        Dim Head = NewHead(TableMode.XYZ, {0, 1, 2},
+            "Init Vel:100",
+            "Move X:0 Y:0 Z:0 Speed:200",
+            "Line X:60 Y:0 Z:0 Speed:10",
+            "Out Num:1 State:1 Mode:2",
+            "End WaitPos:0")
+        Try
+            Assert.True(Head.Run(New CCDPosition, New XYPosition, True, False))
+            Assert.True(WaitFor(Function() Head.AxisX.Position > 105 AndAlso Head.AxisY.Position = 50))
+            Head.Busy = False
+            Assert.True(WaitFor(Function() Not Head.Busy))
+            Thread.Sleep(100)
+            Dim StoppedAt = Head.AxisX.Position
+            Thread.Sleep(300)
+            Assert.Equal(StoppedAt, Head.AxisX.Position, 3)
+            Assert.True(StoppedAt < 150)
+            Assert.False(Bit(Head.YOut(1)))
+        Finally
+            Remove(Head)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub FiveAxisHeadPlansItsLinesAndArcs()
         Dim Head = NewHead(TableMode.XYZCA, {3, 4, 5, 6, 7},
