@@ -35,13 +35,20 @@ Public Module Language
     End Sub
 
     ''' <summary>
-    ''' Applies the form's resources of the system language to the form and all its controls.
+    ''' Applies the form's resources of the system language to the form, all its controls, its menu
+    ''' items and its tray icon.
     ''' </summary>
     Public Sub SetLanguage(f As Form)
         Dim Culture As CultureInfo = If(SysLanguage = LanguageEnum.英文, New CultureInfo("en"), New CultureInfo("zh-CN"))
         Dim Resources As New ComponentResourceManager(f.GetType())
         Resources.ApplyResources(f, "$this", Culture)
         ApplyControls(f.Controls, Resources, Culture)
+        ' Menu items and the tray icon are components, not controls: they are the form's fields
+        ' (WithEvents fields carry a leading "_"), named as their resources.
+        For Each Field In f.GetType().GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+            Dim c = Field.GetValue(f)
+            If TypeOf c Is ToolStripItem OrElse TypeOf c Is NotifyIcon Then Resources.ApplyResources(c, Field.Name.TrimStart("_"c), Culture)
+        Next
     End Sub
 
     Private Sub ApplyControls(Controls As Control.ControlCollection, Resources As ComponentResourceManager, Culture As CultureInfo)

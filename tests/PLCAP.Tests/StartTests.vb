@@ -31,6 +31,25 @@ Public Class StartTests
         If Failure IsNot Nothing Then Throw Failure
     End Sub
 
+    ''' <summary>
+    ''' Shows the main window on a UI thread, runs Work on it and closes it through the program's
+    ''' close request (PLC.Colse shuts down). The PLC's device tree outlives the window, as in the
+    ''' program, so it is taken out before the window is disposed.
+    ''' </summary>
+    Private Shared Sub WithWindow(Work As Action(Of MainForm))
+        OnUiThread(Sub()
+                       Using f As New MainForm
+                           Try
+                               f.Show()
+                               Work(f)
+                           Finally
+                               f.GroupBox3.Controls.Remove(PLC.TreeView1)
+                               f.CloseProgram()
+                           End Try
+                       End Using
+                   End Sub)
+    End Sub
+
     <Fact>
     Public Sub PlcComesUpBehindTheDongleCheckScansShowsItsWindowAndShutsDown()
         If PLC.Runing Then PLC.Colse() : PLC.SaveBase = Nothing
@@ -48,16 +67,11 @@ Public Class StartTests
             Assert.True(PLC.ResourceServiceIsOpen)
 
             Dim Engine As String = "", RunTime As String = "", State As Drawing.Color
-            OnUiThread(Sub()
-                           Using f As New MainForm
-                               f.Show()
-                               Pump(500)
-                               Engine = f.EngineStatus.Text
-                               RunTime = f.RunTime.Text
-                               State = f.RunStates.BackColor
-                               ' The program's close request: the window closes and PLC.Colse shuts down.
-                               f.CloseProgram()
-                           End Using
+            WithWindow(Sub(f)
+                           Pump(500)
+                           Engine = f.EngineStatus.Text
+                           RunTime = f.RunTime.Text
+                           State = f.RunStates.BackColor
                        End Sub)
             Assert.Equal("Communicating", Engine)
             Assert.Matches("^[0-9]+ms$", RunTime)
@@ -67,6 +81,36 @@ Public Class StartTests
             Dim Saved = File.ReadAllBytes("C:/KinTai/Data.kts")
             Assert.Equal(SaveBase.SaveNum, Saved.Length)
             Assert.Equal(4321, BitConverter.ToUInt16(Saved, SaveBase.WR_No + 200))
+        Finally
+            PLC.SaveBase = Nothing
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub WindowFollowsTheSystemLanguageAndKeepsItsTitle()
+        If PLC.Runing Then PLC.Colse() : PLC.SaveBase = Nothing
+        Try
+            StartPlc(Sub() Return)
+            PLC.SaveBase.Write(SaveBase.Language_No, CByte(Language.LanguageEnum.中文))
+            WithWindow(Sub(f)
+                           Pump(300)
+                           Dim Texts = Function() {f.Label1.Text, f.Label8.Text, f.GroupBox1.Text, f.GroupBox3.Text, f.显示窗口ToolStripMenuItem.Text, f.退出程序ToolStripMenuItem.Text, f.NotifyIcon1.Text}
+                           Dim Chinese = Texts()
+                           Dim Title = f.Text
+                           Assert.Equal(MainForm.VersionStr(), Title)
+                           Assert.Equal("引擎状态：", Chinese(0))
+                           Assert.NotNull(f.NotifyIcon1.Icon)
+
+                           PLC.SaveBase.Write(SaveBase.Language_No, CByte(Language.LanguageEnum.英文))
+                           Pump(300)
+                           Assert.Equal({"Engine state:", "Run state/timer:", "Run state", "Devices", "Show window", "Exit program", "PLC control program"}, Texts())
+                           Assert.Equal(Title, f.Text)
+
+                           PLC.SaveBase.Write(SaveBase.Language_No, CByte(Language.LanguageEnum.中文))
+                           Pump(300)
+                           Assert.Equal(Chinese, Texts())
+                           Assert.Equal(Title, f.Text)
+                       End Sub)
         Finally
             PLC.SaveBase = Nothing
         End Try
