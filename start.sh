@@ -10,9 +10,11 @@ cd "$root/run"
 mkdir -p c:/KinTai/DataBack
 cp bin/config.ini c:/KinTai/DataBack/config.ini
 # File streams see c:/KinTai/..., while File.Exists, Directory.Exists and MkDir see the literal
-# names, and C:\ is not folded to c:\: links make every form name the same files.
+# names, and C:\ is not folded to c:\: links make every form name the same files. config.ini gets
+# no link: PLC.Init copies it from DataBack when its literal name is missing.
 ln -sfn c: C:
-for p in KinTai KinTai/DataBack KinTai/config.ini KinTai/Data.kts; do ln -sfn "c:/$p" "c:\\${p//\//\\}"; done
+rm -f 'c:\KinTai\config.ini'
+for p in KinTai KinTai/DataBack KinTai/Data.kts; do ln -sfn "c:/$p" "c:\\${p//\//\\}"; done
 export MONO_IOMAP=all
 mono bin/ResourceService.exe & service=$!
 trap 'kill $service 2>/dev/null' EXIT

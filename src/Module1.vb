@@ -2751,8 +2751,9 @@ Public Module Module1
         ''' <param name="EndAddr"></param>
         ''' <returns></returns>
         Public Shared Function Interval(StartAddr As Double, EndAddr As Double) As UShort
-            ' Returns the distance in bits. For example, 10.05 to 11.02 is 178 − 165 = 13.
-            Return Addr_To_No(EndAddr) - Addr_To_No(StartAddr)
+            ' Returns the distance in bits, either way. For example, 10.05 to 11.02 is 178 − 165 = 13,
+            ' and 11.02 to 10.05 is 13 as well.
+            Return Math.Abs(CInt(Addr_To_No(EndAddr)) - Addr_To_No(StartAddr))
         End Function
         Public Shared Function No_To_Addr(No As Integer) As Double
             ' For example, 165 gives 10 + 5 * 0.01 = 10.05.

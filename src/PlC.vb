@@ -4,7 +4,7 @@ Imports System.Runtime.InteropServices
 Imports Kintai.App
 
 Partial Public Class PLC
-
+    Inherits DSComm._Comm_Object
     Friend Shared TreeView1 As New TreeView
 #Region "国际化"
 

@@ -141,13 +141,13 @@ Public Class ST06D
             Next
             If Ack_Byte(Ack_Byte.Length - 1) = LowestDataByte And
                 Ack_Byte(Ack_Byte.Length - 2) = HighestDataByte Then
-                ' The byte count halved gives the word count, so 12 data bytes give 6 words. "/"
-                ' is floating division rounded to Byte, so an odd count rounds half to even.
-                Dim lenth As Byte = Ack_Byte(2) / 2
+                ' Every data byte lands in a word, two a word, the first one high: 12 data bytes
+                ' give 6 words, and the 3 coil bytes of 24 coils give 2, the last one's low byte 0.
+                Dim lenth As Byte = (Ack_Byte(2) + 1) \ 2
                 Data = New Bit16_Base((lenth - 1)) {}
                 For i As Integer = 0 To Data.Length - 1 '轉為int
                     Data(i).By(1) = Ack_Byte(i * 2 + 3)
-                    Data(i).By(0) = Ack_Byte(i * 2 + 4)
+                    If i * 2 + 1 < Ack_Byte(2) Then Data(i).By(0) = Ack_Byte(i * 2 + 4)
                 Next
                 Return True
             Else

@@ -2,8 +2,8 @@
 ' line, each on its 127.0.0.1 port, e.g.
 '   mono SerialDevices.exe rs485=5001 st03d=5002 st06d=5003 modbus=5004 he200m=5005 lk3000=5006 efd=5007 valve=5008
 ' and runs until killed. Point a COM port at one with PLCAP_COMn=127.0.0.1:port.
-' rs485: DTC controllers and ST03D modules at addresses 1..8; st03d, st06d, he200m: one device at
-' address 1; modbus: slaves 1..8.
+' rs485: DTC controllers and ST03D modules at addresses 1..8; st03d, he200m: one device at
+' address 1; st06d, modbus: slaves 1..8 (ST06D unit i of config.ini is slave i + 1).
 Namespace SerialDevices
 
 Module Program
@@ -30,11 +30,11 @@ Module Program
                     Dim l As New Rs485Line(Port)
                     l.Scales(1) = New St03dModule
                     d = l
-                Case "st06d", "he200m"
+                Case "he200m"
                     Dim s As New ModbusRtuSlave(Port)
                     s.Units(1) = New ModbusUnit
                     d = s
-                Case "modbus"
+                Case "modbus", "st06d"
                     Dim s As New ModbusRtuSlave(Port)
                     For i As Byte = 1 To 8
                         s.Units(i) = New ModbusUnit

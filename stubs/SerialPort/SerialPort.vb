@@ -7,8 +7,9 @@
 ' e.g.  PLCAP_COM3=127.0.0.1:5003  (host:port; the name is upper-cased: "com3" -> PLCAP_COM3).
 ' Open connects a TcpClient to it; a port without a variable fails to Open with IOException, like a
 ' missing port. Bytes from the peer are buffered for Read/ReadLine/ReadExisting/BytesToRead, and
-' DataReceived (SerialData.Chars) is raised on a thread-pool thread once BytesToRead reaches
-' ReceivedBytesThreshold (one handler call at a time; raised again when more bytes arrive).
+' DataReceived (SerialData.Chars) is raised on a thread of its own (not the thread pool, which can be
+' busy and deliver a reply late) once BytesToRead reaches ReceivedBytesThreshold (one handler call at
+' a time; raised again when more bytes arrive).
 ' Serial settings (BaudRate, Parity, ...) are validated like the real class but do not change the
 ' byte stream.
 Imports System.ComponentModel
@@ -247,7 +248,7 @@ Public Class SerialPort
                 End If
                 _dispatching = True
             End SyncLock
-            ThreadPool.QueueUserWorkItem(AddressOf Dispatch)
+            Call New Thread(AddressOf Dispatch) With {.IsBackground = True}.Start()
         Loop
     End Sub
 

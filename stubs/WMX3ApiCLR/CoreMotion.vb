@@ -325,13 +325,6 @@ Namespace WMX3ApiCLR
             Me.Api = api
         End Sub
 
-        Private Function Check(axis As Integer) As Integer
-            Dim e = Sim.CheckDevice(Api)
-            If e = 0 Then e = Sim.CheckAxis(axis)
-            If e = 0 Then Sim.Update()
-            Return e
-        End Function
-
         ''' <summary>
         ''' CurrentPos homing takes the present position as HomePosition at once. The other types
         ''' travel at the fast homing speed to the machine origin plus HomeShiftDistance, which then
@@ -339,7 +332,7 @@ Namespace WMX3ApiCLR
         ''' </summary>
         Public Function StartHome(axis As Integer) As Integer
             SyncLock Sim.Lock
-                Dim e = Check(axis)
+                Dim e = Sim.CheckAxisNow(Api, axis)
                 If e = 0 Then e = Sim.CheckReady(axis)
                 If e <> 0 Then Return e
                 Dim hp = Sim.HomParam(axis), ax = Sim.Axes(axis)
@@ -364,7 +357,7 @@ Namespace WMX3ApiCLR
 
         Public Function SetHomeDone(axis As Integer, value As Byte) As Integer
             SyncLock Sim.Lock
-                Dim e = Check(axis)
+                Dim e = Sim.CheckAxisNow(Api, axis)
                 If e = 0 Then Sim.Axes(axis).HomeDone = value <> 0
                 Return e
             End SyncLock
@@ -380,7 +373,7 @@ Namespace WMX3ApiCLR
 
         Private Function SetPos(axis As Integer, position As Double) As Integer
             SyncLock Sim.Lock
-                Dim e = Check(axis)
+                Dim e = Sim.CheckAxisNow(Api, axis)
                 If e <> 0 Then Return e
                 Dim ax = Sim.Axes(axis)
                 If ax.Move IsNot Nothing OrElse Sim.PathOwner(axis) IsNot Nothing Then Return ErrorCode.AxisBusy
@@ -398,17 +391,10 @@ Namespace WMX3ApiCLR
             Me.Api = api
         End Sub
 
-        Private Function Check(axis As Integer) As Integer
-            Dim e = Sim.CheckDevice(Api)
-            If e = 0 Then e = Sim.CheckAxis(axis)
-            If e = 0 Then Sim.Update()
-            Return e
-        End Function
-
         ''' <summary>Switching the servo off stops the axis.</summary>
         Public Function SetServoOn(axis As Integer, value As Byte) As Integer
             SyncLock Sim.Lock
-                Dim e = Check(axis)
+                Dim e = Sim.CheckAxisNow(Api, axis)
                 If e <> 0 Then Return e
                 If value = 0 Then
                     Dim p = Sim.PathOwner(axis)
@@ -423,13 +409,13 @@ Namespace WMX3ApiCLR
         ''' <summary>The simulated amplifiers raise no alarms, so there is nothing to clear.</summary>
         Public Function ClearAmpAlarm(axis As Integer) As Integer
             SyncLock Sim.Lock
-                Return Check(axis)
+                Return Sim.CheckAxisNow(Api, axis)
             End SyncLock
         End Function
 
         Public Function ClearAxisAlarm(axis As Integer) As Integer
             SyncLock Sim.Lock
-                Return Check(axis)
+                Return Sim.CheckAxisNow(Api, axis)
             End SyncLock
         End Function
     End Class

@@ -146,6 +146,14 @@ Namespace WMX3ApiCLR
             Return 0
         End Function
 
+        ''' <summary>The device and axis checks, then the axes brought up to now; the first error code.</summary>
+        Friend Shared Function CheckAxisNow(api As WMX3Api, axis As Integer) As Integer
+            Dim e = CheckDevice(api)
+            If e = 0 Then e = CheckAxis(axis)
+            If e = 0 Then Update()
+            Return e
+        End Function
+
         ''' <summary>Conditions for starting a motion on an axis.</summary>
         Friend Shared Function CheckReady(axis As Integer) As Integer
             Dim e = CheckAxis(axis)

@@ -286,6 +286,8 @@ Public Class HostLinkTests
         OpenMemory()
         Dim Cam As New Camera
         Dim Block = 456524 + (Cam.CameraNum + Camera.StartNum) * 10000
+        ' Busy until the stand-in is up and answers (its start sets every camera idle).
+        PLC.SaveBase.Write(Block + Camera.AddrEnum.TriggerNum, CShort(0))
         Dim StandIn = StartStandIn("VisionService.exe", "12.5 -3.25 1.5")
         Try
             Assert.True(WaitFor(Function() Not Cam.Busy, 10000))

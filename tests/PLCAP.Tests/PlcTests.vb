@@ -129,6 +129,20 @@ Public Class PlcTests
         PLC.ZRST(True, 23.14, 24.02)
         Assert.Equal(&H3FFF, PLC.WR(23).U)
         Assert.Equal(&HFFFC, PLC.WR(24).U)
+
+        ' Reversed ranges in the scan: ZRST clears 33.05 down to 33.02, SR moves every bit one place
+        ' toward 40.00 and sets 40.03; the PLC keeps scanning.
+        PLC.WR(33).U = &HFFFF
+        PLC.WR(40).U = &H5
+        Dim Once As Boolean = True
+        StartPlc(Sub()
+                     If Once Then PLC.ZRST(True, 33.05, 33.01) : PLC.SR(True, True, 40.03, 40.0) : Once = False
+                 End Sub)
+        Assert.True(WaitFor(Function() Not Once))
+        Threading.Thread.Sleep(100)
+        Assert.True(PLC.Runing)
+        Assert.Equal(&HFFC3, PLC.WR(33).U)
+        Assert.Equal(&HA, PLC.WR(40).U)
     End Sub
 
     <Fact>

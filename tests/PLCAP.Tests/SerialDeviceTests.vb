@@ -162,6 +162,12 @@ Public Class SerialDeviceTests
             Assert.True(Six.WriteBit(1, ST06D.CommandCode.PC1, ST06D.EnType.Invalid))
             Assert.True(Six.ReadBit(1, ST06D.CommandCode.TV, 16, Bits))
             Assert.Equal(0US, Bits.Single().U)
+            ' Odd coil-byte counts: every byte lands in a word, the first one high, and no CRC byte.
+            Port.Units(2).Coils(1) = True : Port.Units(2).Coils(&HC) = True : Port.Units(2).Coils(&H10) = True
+            Assert.True(Six.ReadBit(1, ST06D.CommandCode.TV, 8, Bits))
+            Assert.Equal({&H200US}, Bits.Select(Function(b) b.U))
+            Assert.True(Six.ReadBit(1, ST06D.CommandCode.TV, 24, Bits))
+            Assert.Equal({&H210US, &H100US}, Bits.Select(Function(b) b.U))
             Six.SerialPort_Close()
         End Using
     End Sub
