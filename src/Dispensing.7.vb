@@ -1,4 +1,4 @@
-﻿Imports Microsoft.VisualBasic.Constants
+Imports Microsoft.VisualBasic.Constants
 Imports Microsoft.VisualBasic.FileIO
 Imports WMX3ApiCLR
 Imports System.CodeDom
