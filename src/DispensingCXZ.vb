@@ -10,14 +10,19 @@ Public Class DispensingCXZ
     Private ReadOnly PathCommandPoint As List(Of AdvMot.PathIntplLookaheadCommandPoint)
 
     ''' <summary>
-    ''' Shared, so each new instance replaces it for every instance, and Close on any one instance
-    ''' disposes the object all of them use.
+    ''' Shared by every instance; the first instance creates it, and Close on the last open instance
+    ''' disposes it.
     ''' </summary>
     Public Shared WithEvents AdvancedMotion As AdvancedMotion
+    Private Shared OpenCount As Integer
+    Private Closed As Boolean
 
     Public Sub New(AxisC As Wmx_Axis, AxisX As Wmx_Axis, AxisZ As Wmx_Axis, iDMC As Integer)
 
-        AdvancedMotion = New AdvancedMotion(Wmx_ControlerBase.Wmx3Lib)
+        If AdvancedMotion Is Nothing Then
+            AdvancedMotion = New AdvancedMotion(Wmx_ControlerBase.Wmx3Lib)
+        End If
+        OpenCount += 1
         Me.AxisC = AxisC
         Me.AxisX = AxisX
         Me.AxisZ = AxisZ
@@ -47,7 +52,14 @@ Public Class DispensingCXZ
 
     Public Sub Close()
         ClearPath()
-        AdvancedMotion.Dispose()
+        If Not Closed Then
+            Closed = True
+            OpenCount -= 1
+            If OpenCount = 0 Then
+                AdvancedMotion.Dispose()
+                AdvancedMotion = Nothing
+            End If
+        End If
     End Sub
 
 
