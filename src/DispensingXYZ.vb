@@ -28,10 +28,15 @@ Public Class DispensingXYZ
     '''    运动库 只能开一个
     ''' </summary>
     Public Shared Property AdvancedMotion As AdvancedMotion
+    Private Shared OpenCount As Integer
+    Private Closed As Boolean
     Public Sub New(AxisX As Wmx_Axis, AxisY As Wmx_Axis, AxisZ As Wmx_Axis, iDMC As Integer)
-        ' AdvancedMotion is Shared, so each new instance replaces the object that every instance
-        ' uses, and Close on any instance disposes that shared object.
-        AdvancedMotion = New AdvancedMotion(Wmx_ControlerBase.Wmx3Lib)
+        ' AdvancedMotion is Shared, so every instance uses the same object, and it is disposed
+        ' only when the last open instance is closed.
+        If AdvancedMotion Is Nothing Then
+            AdvancedMotion = New AdvancedMotion(Wmx_ControlerBase.Wmx3Lib)
+        End If
+        OpenCount += 1
         Me.AxisX = AxisX
         Me.AxisY = AxisY
         Me.AxisZ = AxisZ
@@ -55,11 +60,18 @@ Public Class DispensingXYZ
         ClearPath()
     End Sub
     ''' <summary>
-    ''' Stops and clears the path, then disposes the shared AdvancedMotion.
+    ''' Stops and clears the path, then disposes the shared AdvancedMotion when no other instance is open.
     ''' </summary>
     Public Sub Close()
         ClearPath()
-        AdvancedMotion.Dispose()
+        If Closed Then Return
+        Closed = True
+        OpenCount -= 1
+        If OpenCount <= 0 Then
+            OpenCount = 0
+            AdvancedMotion.Dispose()
+            AdvancedMotion = Nothing
+        End If
     End Sub
 
     ''' <summary>
@@ -91,9 +103,9 @@ Public Class DispensingXYZ
 
         ' The composite acceleration uses the X axis value only.
         pathConfig.CompositeAcc = Me.AxisX.Acc
-        ' Only exactly 0 takes the X-axis limit; any other value, negative included, is passed to
-        ' the controller as is.
-        If MaxVel = 0 Then
+        ' 0 or a negative value takes the X-axis limit; a positive value is passed to the
+        ' controller as is.
+        If MaxVel <= 0 Then
             pathConfig.CompositeVel = Me.AxisX.MaxVel / 60.0 * Me.AxisX.TurnDistance
         Else
             pathConfig.CompositeVel = MaxVel
