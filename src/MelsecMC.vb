@@ -42,6 +42,9 @@ Public Class MelsecMC
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
+                If Not IsNothing(TcpClient) Then
+                    TcpClient.Close()
+                End If
             End If
         End If
         Me.disposedValue = True
@@ -63,6 +66,10 @@ Public Class MelsecMC
     Public Shared Property ReturnDelay() As Integer = 100
 
     Private Sub Write_Data(Command() As Byte)
+        If TcpClient.Client.Available > 0 Then
+            Dim Stale(TcpClient.Client.Available - 1) As Byte
+            TcpClient.Client.Receive(Stale)
+        End If
         TcpClient.Client.Send(Command)
         Threading.Thread.Sleep(Delay)
     End Sub
@@ -80,10 +87,20 @@ Public Class MelsecMC
         Dim Ping As New System.Net.NetworkInformation.Ping
         Try
             If Ping.Send(PLC_IP).Status = Net.NetworkInformation.IPStatus.Success Then
-                TcpClient = New TcpClient(PLC_IP, port)
+                Dim NewClient As New TcpClient(PLC_IP, port)
+                ' The client is swapped while holding the busy guard.
+                Do While Threading.Interlocked.Exchange(Busy, 1) <> 0
+                    Threading.Thread.Sleep(1)
+                Loop
+                Try
+                    If Not IsNothing(TcpClient) Then
+                        TcpClient.Close()
+                    End If
+                    TcpClient = NewClient
+                Finally
+                    Threading.Interlocked.Exchange(Busy, 0)
+                End Try
                 ALM = False
-                ' A new connection also clears the busy guard.
-                Threading.Interlocked.Exchange(Busy, 0)
                 Return True
             Else
                 ALM = True
@@ -100,7 +117,7 @@ Public Class MelsecMC
 
 
     ''' <summary>
-    ''' Acts only on a connected client, and clears ALM only in that case.
+    ''' Closes any existing client, and clears ALM only when it was connected.
     ''' </summary>
     Public Sub Close()
         If Not IsNothing(TcpClient) Then
@@ -108,6 +125,8 @@ Public Class MelsecMC
                 TcpClient.Client.Close()
                 TcpClient.Close()
                 ALM = False
+            Else
+                TcpClient.Close()
             End If
         End If
     End Sub
