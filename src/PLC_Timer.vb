@@ -24,8 +24,8 @@ Public Class PLC_Timer
     ''' overlap.
     ''' </summary>
     Public Sub Start()
-        T.Start()
         T.AutoReset = False
+        T.Start()
         st.Restart()
         Enabled = True
     End Sub
@@ -89,8 +89,8 @@ Public Class PLC_Timer
         Catch ex As Exception
 
         Finally
-            ' Once PLC.Runing is false the timer is not re-armed, and IsAlive turns False.
-            If PLC.Runing Then
+            ' Once PLC.Runing is false or Stop was called, the timer is not re-armed, and IsAlive turns False.
+            If PLC.Runing AndAlso Enabled Then
                 T.Start()
             Else
                 Enabled = False
