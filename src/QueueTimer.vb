@@ -25,8 +25,13 @@ Public Class QueueTimer
     Delegate Sub WaitOrTimerDelegate(ByVal lpParameter As IntPtr, ByVal timerOrWaitFired As Boolean)
     Private ReadOnly Work As Th_Work
     Private ReadOnly st As New Stopwatch
+    Private ReadOnly disposeLock As New Object
+    Private disposedT As Boolean
     Public Sub Dispose() Implements IDisposable.Dispose
-        Me.Delete()
+        SyncLock disposeLock
+            disposedT = True
+            Me.Delete()
+        End SyncLock
     End Sub
     Private RunTimeT As Long, RealTimeT As Long
     Public ReadOnly Property RunTime As Long
@@ -50,22 +55,28 @@ Public Class QueueTimer
             ' On the first call st has never run, so RunTime is 0.
             RunTimeT = st.ElapsedMilliseconds
             st.Restart()
-            Work.Invoke(Name)
+            Try
+                Work.Invoke(Name)
+            Catch ex As Exception
+                Debug.WriteLine(ex.ToString())
+            End Try
             RealTimeT = st.ElapsedMilliseconds
             ' Deletes the fired one-shot timer before a new one is created, since mlTimer is
             ' overwritten.
-            Me.Stop()
-            If PLC.Runing Then
-                ' Waits only the rest of the interval, so cycle starts stay about Interval
-                ' apart. For example, Interval 100 and work 30 gives the next start in 70.
-                ' Work at or past Interval, or Interval of 0 or less, restarts at once.
-                If RealTimeT < Interval Then
-                    Start(Interval - RealTimeT)
-                Else
-                    Start(0)
-                End If
+            SyncLock disposeLock
+                Me.Stop()
+                If PLC.Runing AndAlso Not disposedT Then
+                    ' Waits only the rest of the interval, so cycle starts stay about Interval
+                    ' apart. For example, Interval 100 and work 30 gives the next start in 70.
+                    ' Work at or past Interval, or Interval of 0 or less, restarts at once.
+                    If RealTimeT < Interval Then
+                        Start(Interval - RealTimeT)
+                    Else
+                        Start(0)
+                    End If
 
-            End If
+                End If
+            End SyncLock
         Catch ex As Exception
         End Try
 
