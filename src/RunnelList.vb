@@ -62,8 +62,10 @@ Public Class RunnelList(Of T)
         Dim index As Integer = alist.IndexOf(item)
         If index >= 0 Then
             alist(index) = Nothing
+            alist.RemoveAt(index)
+            Return True
         End If
-        Return alist.Remove(item)
+        Return False
     End Function
 
     Public Sub RemoveAt(ByVal index As Integer)
