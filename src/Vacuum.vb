@@ -122,13 +122,13 @@ Public Class Vacuum
 
             Tim_Internal = True
             ' St1 restarts only when it is not already running, so it keeps counting across scans
-            ' until On is confirmed. It then stops, and OnTime holds the last response time.
+            ' until On is confirmed or the valve closes. It then stops, and OnTime holds the last time.
             If Valve And Not [On] And Not St1.IsRunning Then
                 St1.Stop()
                 St1.Reset()
                 St1.Start()
             End If
-            If Valve And [On] And St1.IsRunning Then
+            If (Not Valve Or [On]) And St1.IsRunning Then
                 St1.Stop()
             End If
             ' St2 works like St1, but for closing and the Off confirmation.
@@ -137,7 +137,7 @@ Public Class Vacuum
                 St2.Reset()
                 St2.Start()
             End If
-            If Not Valve And Off And St2.IsRunning Then
+            If (Valve Or Off) And St2.IsRunning Then
                 St2.Stop()
             End If
 
