@@ -546,8 +546,8 @@ Public Class Wmx_Axis
             ' Only False stops motion, and only while the axis is busy. Setting True does nothing.
             If Value = False And Me.Busy() Then
                 If immediately Then
-                    Dim Errs = CoreMotion.Motion.Stop(Num)
-                    ErrProcess(ErrModule.CoreMotion, "Stop", Errs, False, "Busy")
+                    Dim Errs = CoreMotion.Motion.ExecQuickStop(Num)
+                    ErrProcess(ErrModule.CoreMotion, "ExecQuickStop", Errs, False, "Busy")
 
                 Else
                     Dim Errs = CoreMotion.Motion.Stop(Num)
@@ -777,10 +777,9 @@ Public Class Wmx_Axis
             Return SystemParam.LimitParam(Num).SoftLimitType <> LimitSwitchType.None
         End Get
         Set(ByVal value As Boolean)
-            ' Enabling reloads SystemParam first. Disabling edits the current copy without
-            ' reloading it.
+            ' SystemParam is reloaded first, whether enabling or disabling.
+            GetSystemParam()
             If value Then
-                GetSystemParam()
                 If SystemParam.LimitParam(Num).SoftLimitType <> LimitSwitchType.Dec Then
                     SystemParam.LimitParam(Num).SoftLimitType = LimitSwitchType.Dec
                     SetSystemParam()
@@ -796,8 +795,10 @@ Public Class Wmx_Axis
     ''' 伺服报警清除
     ''' </summary>
     Sub ALM_Clr()
-        CoreMotion.AxisControl.ClearAmpAlarm(Num)
-        CoreMotion.AxisControl.ClearAxisAlarm(Num)
+        Dim Errs = CoreMotion.AxisControl.ClearAmpAlarm(Num)
+        ErrProcess(ErrModule.CoreMotion, "ClearAmpAlarm", Errs, False, "ALM_Clr")
+        Errs = CoreMotion.AxisControl.ClearAxisAlarm(Num)
+        ErrProcess(ErrModule.CoreMotion, "ClearAxisAlarm", Errs, False, "ALM_Clr")
     End Sub
 
 
@@ -965,6 +966,12 @@ Public Class Wmx_Axis
                             If Card.Axis(Vector_AxisList(i, 0)).DotFlag(i) And Card.Axis(Vector_AxisList(i, 1)).DotFlag(i) And Card.Axis(Vector_AxisList(i, 2)).DotFlag(i) And Card.Axis(Vector_AxisList(i, 3)).DotFlag(i) Then
                                 Card.Axis(Vector_AxisList(i, 0)).DotRunReset()
                             End If
+                        Case 5 To 8
+                            Dim AllAt As Boolean = True
+                            For j = 0 To Vector_Num(i)
+                                AllAt = AllAt And Card.Axis(Vector_AxisList(i, j)).DotFlag(i)
+                            Next
+                            If AllAt Then Card.Axis(Vector_AxisList(i, 0)).DotRunReset()
                         Case Else
                             ' Here too, reaching point i clears every run request of this axis.
                             If DotFlag(i) Then DotRunReset()

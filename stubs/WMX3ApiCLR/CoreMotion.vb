@@ -316,6 +316,11 @@ Namespace WMX3ApiCLR
                 Return 0
             End SyncLock
         End Function
+
+        ''' <summary>The quick stop: the simulated axes have no stop ramp, so it stops like Stop.</summary>
+        Public Function ExecQuickStop(axis As Integer) As Integer
+            Return [Stop](axis)
+        End Function
     End Class
 
     Public Class Home
