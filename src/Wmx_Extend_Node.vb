@@ -41,7 +41,7 @@ Public Class Wmx_Extend_Node
         ' list.
         For I = 0 To NodeInfo.AxisInfo.Length - 1
             If Not IsNothing(NodeInfo.AxisInfo(I)) Then
-                Axis.Add(New Wmx_Axis(NodeInfo, 0, Wmx_Axis.ModeType.PulseAxis))
+                Axis.Add(New Wmx_Axis(NodeInfo, I, Wmx_Axis.ModeType.PulseAxis))
                 Wmx_ControlerBase.Card.Axis.Add(Axis(Axis.Count - 1))
             End If
         Next
@@ -112,7 +112,7 @@ Public Class Wmx_Extend_Node
         Dim YCnt As Integer
         For I = 0 To NodeInfo.AxisInfo.Length - 1
             If Not IsNothing(NodeInfo.AxisInfo(I)) Then
-                Axis.Add(New Wmx_Axis(NodeInfo, 0, Wmx_Axis.ModeType.PulseAxis))
+                Axis.Add(New Wmx_Axis(NodeInfo, I, Wmx_Axis.ModeType.PulseAxis))
                 Wmx_ControlerBase.Card.Axis.Add(Axis(Axis.Count - 1))
                 TreeNode.Nodes(TreeNode.Nodes.Count - 1).Nodes.Add("Axis" & I & " " & Wmx_Axis.ModeType.PulseAxis.ToString)
             End If
