@@ -308,7 +308,7 @@ Public Class Wmx_IO
                     Y.Add(New Wmx_Y(Me, Y.Count, Card.Out_CH + i * 0.01, outIndex + i * 0.01))
                 Next
                 Me.NodeInfo.OutputAddr = outIndex
-                Me.NodeInfo.InputSize = 4
+                Me.NodeInfo.OutputSize = 4
 
                 MyInCH = 0
                 MyInAddr = 0

@@ -15,6 +15,7 @@ Namespace WMX3ApiCLR.EcApiCLR
         Public InputAddr As Integer
         Public InputSize As Integer
         Public OutputAddr As Integer
+        Public OutputSize As Integer
         Public NumOfAxes As Integer
         ''' <summary>One entry per axis slot; Nothing where the slave has no axis.</summary>
         Public AxisInfo As EcSlaveAxisInfo() = New EcSlaveAxisInfo(7) {}
@@ -41,7 +42,7 @@ Namespace WMX3ApiCLR.EcApiCLR
                 If e <> 0 Then Return e
                 If info Is Nothing Then info = New EcMasterInfo
                 info.Slaves = Sim.Slaves.Select(Function(s, i) New EcSlaveInfo With {.Id = i, .ProductCode = s.ProductCode,
-                    .InputAddr = s.InputAddr, .InputSize = s.InSize, .OutputAddr = s.OutputAddr}).ToArray()
+                    .InputAddr = s.InputAddr, .InputSize = s.InSize, .OutputAddr = s.OutputAddr, .OutputSize = s.OutSize}).ToArray()
                 Return 0
             End SyncLock
         End Function
