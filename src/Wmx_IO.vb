@@ -325,7 +325,7 @@ Public Class Wmx_IO
                     Y.Add(New Wmx_Y(Me, Y.Count, Card.Out_CH + i * 0.01, outIndex + i * 0.01))
                 Next
                 Me.NodeInfo.OutputAddr = outIndex
-                Me.NodeInfo.InputSize = 3
+                Me.NodeInfo.OutputSize = 3
 
                 MyInCH = 0
                 MyInAddr = 0
@@ -344,7 +344,7 @@ Public Class Wmx_IO
                     Y.Add(New Wmx_Y(Me, Y.Count, Card.Out_CH + i * 0.01, outIndex + i * 0.01))
                 Next
                 Me.NodeInfo.OutputAddr = outIndex
-                Me.NodeInfo.InputSize = 2
+                Me.NodeInfo.OutputSize = 2
 
                 MyInCH = 0
                 MyInAddr = 0
@@ -362,7 +362,7 @@ Public Class Wmx_IO
                     Y.Add(New Wmx_Y(Me, Y.Count, Card.Out_CH + i * 0.01, outIndex + i * 0.01))
                 Next
                 Me.NodeInfo.OutputAddr = outIndex
-                Me.NodeInfo.InputSize = 2
+                Me.NodeInfo.OutputSize = 2
 
                 MyInCH = 0
                 MyInAddr = 0
@@ -379,7 +379,7 @@ Public Class Wmx_IO
                     Y.Add(New Wmx_Y(Me, Y.Count, Card.Out_CH + i * 0.01, outIndex + i * 0.01))
                 Next
                 Me.NodeInfo.OutputAddr = outIndex
-                Me.NodeInfo.InputSize = 1
+                Me.NodeInfo.OutputSize = 1
 
                 MyInCH = 0
                 MyInAddr = 0
@@ -415,7 +415,7 @@ Public Class Wmx_IO
                     Y.Add(New Wmx_Y(Me, Y.Count, Card.Out_CH + i * 0.01, outIndex + i * 0.01))
                 Next
                 Me.NodeInfo.OutputAddr = outIndex
-                Me.NodeInfo.InputSize = 2
+                Me.NodeInfo.OutputSize = 2
 
                 MyOutCH = Card.Out_CH
                 MyOutAddr = Me.NodeInfo.OutputAddr
@@ -445,7 +445,7 @@ Public Class Wmx_IO
                     Y.Add(New Wmx_Y(Me, Y.Count, Card.Out_CH + i * 0.01, outIndex + i * 0.01))
                 Next
                 Me.NodeInfo.OutputAddr = outIndex
-                Me.NodeInfo.InputSize = 4
+                Me.NodeInfo.OutputSize = 4
 
                 MyOutCH = Card.Out_CH
                 MyOutAddr = Me.NodeInfo.OutputAddr
