@@ -96,8 +96,8 @@ Public Class DispensingCXZ
 
         ' The composite acceleration is taken from the X axis alone.
         cfg.CompositeAcc = AxisX.Acc
-        ' The default of zero means the C axis limit is used as the composite velocity.
-        If (C_MaxVel = 0) Then
+        ' Zero, the default, or less means the C axis limit is used as the composite velocity.
+        If (C_MaxVel <= 0) Then
             cfg.CompositeVel = AxisC.MaxVel / 60 * AxisC.TurnDistance
         Else
             cfg.CompositeVel = C_MaxVel

@@ -10,12 +10,17 @@ Public Class DispensingXY
     ''' </summary>
     Private ReadOnly PathCommandPoint As List(Of WMX3ApiCLR.AdvMotion.PathIntplLookaheadCommandPoint)
     ''' <summary>
-    ''' Shared across all instances, so each constructor replaces it for every instance, and Close
-    ''' on any instance disposes the one they all use.
+    ''' Shared by all instances: the first one creates it, and Close on the last open instance
+    ''' disposes it.
     ''' </summary>
     Shared Property AdvancedMotion As WMX3ApiCLR.AdvancedMotion
+    Private Shared OpenCount As Integer
+    Private Closed As Boolean
     Public Sub New(AxisX As Wmx_Axis, AxisY As Wmx_Axis, iDMC As Integer)
-        AdvancedMotion = New WMX3ApiCLR.AdvancedMotion(Wmx_ControlerBase.Wmx3Lib)
+        If AdvancedMotion Is Nothing Then
+            AdvancedMotion = New WMX3ApiCLR.AdvancedMotion(Wmx_ControlerBase.Wmx3Lib)
+        End If
+        OpenCount += 1
         Me.AxisX = AxisX
         Me.AxisY = AxisY
         Me.iDMC = iDMC
@@ -38,7 +43,13 @@ Public Class DispensingXY
         ClearPath()
         ' Clears the path before the shared AdvancedMotion is disposed, since ClearPath still uses
         ' it.
-        AdvancedMotion.Dispose()
+        If Closed Then Return
+        Closed = True
+        OpenCount -= 1
+        If OpenCount = 0 Then
+            AdvancedMotion.Dispose()
+            AdvancedMotion = Nothing
+        End If
     End Sub
 
 
@@ -64,8 +75,8 @@ Public Class DispensingXY
 
         ' The composite acceleration is taken from X only.
         _PathIntplLookaheadConfiguration.CompositeAcc = AxisX.Acc
-        ' A MaxVel of 0 means the composite speed falls back to X's own limit.
-        If MaxVel = 0 Then
+        ' A MaxVel of 0 or less means the composite speed falls back to X's own limit.
+        If MaxVel <= 0 Then
             _PathIntplLookaheadConfiguration.CompositeVel = AxisX.MaxVel / 60 * AxisX.TurnDistance
         Else
             _PathIntplLookaheadConfiguration.CompositeVel = MaxVel
