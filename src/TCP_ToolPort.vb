@@ -8,6 +8,8 @@ Imports System.Threading
 ''' answered by one reply line. Every command method takes the Busy flag and tries up to LetCount +
 ''' 1 times. It sets ALM False once a reply is accepted and True when all attempts fail, the link is
 ''' down, or an exception occurs.
+''' Before each send it drops any late reply that is still waiting, so that reply is not taken as
+''' the answer to the new command.
 ''' </summary>
 Public Class TCP_ToolPort
     Implements IDisposable
@@ -82,12 +84,19 @@ Public Class TCP_ToolPort
             If Rep.Status = IPStatus.Success Then
                 ' This constructor connects at once, so the line blocks until the connection is
                 ' made or throws.
-                tcpClient = New TcpClient(ServerIP, port)
-                netStream = tcpClient.GetStream()
-                SW = New StreamWriter(netStream) With {.NewLine = vbCrLf}
-                ' A fresh connection starts with Busy cleared, so a flag still set from an earlier
-                ' connection cannot block the first command.
-                Interlocked.Exchange(Busy, 0)
+                Dim NewClient As New TcpClient(ServerIP, port)
+                ' The old client is closed and the new one put in while holding the busy guard.
+                Do While Interlocked.Exchange(Busy, 1) <> 0
+                    Threading.Thread.Sleep(1)
+                Loop
+                Try
+                    If Not IsNothing(tcpClient) Then tcpClient.Close()
+                    tcpClient = NewClient
+                    netStream = tcpClient.GetStream()
+                    SW = New StreamWriter(netStream) With {.NewLine = vbCrLf}
+                Finally
+                    Interlocked.Exchange(Busy, 0)
+                End Try
                 Return True
             Else
                 Return False
@@ -99,13 +108,14 @@ Public Class TCP_ToolPort
         End Try
     End Function
     ''' <summary>
-    ''' Closes only while the socket still reports Connected. After a drop that the socket has
-    ''' already noticed, nothing is closed here.
+    ''' Closes the client, also after a drop that the socket has already noticed.
     ''' </summary>
     Public Sub Close()
         If Not IsNothing(tcpClient) Then
             If tcpClient.Connected Then
                 tcpClient.Client.Close()
+                tcpClient.Close()
+            Else
                 tcpClient.Close()
             End If
         End If
@@ -185,6 +195,7 @@ Public Class TCP_ToolPort
                 '		///////////发送报文////////////////
                 For LetTic = 0 To LetCount
                     SD = "?M"
+                    If netStream.DataAvailable Then netStream.Read(New Byte(tcpClient.ReceiveBufferSize - 1) {}, 0, tcpClient.ReceiveBufferSize)
                     SW.WriteLine(SD)
                     SW.Flush()
                     '		///////////接收应答////////////////
@@ -240,6 +251,7 @@ Public Class TCP_ToolPort
                 '		///////////发送报文////////////////
                 For LetTic = 0 To LetCount
                     SD = "?E"
+                    If netStream.DataAvailable Then netStream.Read(New Byte(tcpClient.ReceiveBufferSize - 1) {}, 0, tcpClient.ReceiveBufferSize)
                     SW.WriteLine(SD)
                     SW.Flush()
                     '		///////////接收应答////////////////
@@ -291,6 +303,7 @@ Public Class TCP_ToolPort
                     ' CInt(True) is -1 in Visual Basic, so Abs turns True into "M1" and False into
                     ' "M0".
                     SD = "M" & Math.Abs(CInt(State))
+                    If netStream.DataAvailable Then netStream.Read(New Byte(tcpClient.ReceiveBufferSize - 1) {}, 0, tcpClient.ReceiveBufferSize)
                     SW.WriteLine(SD)
                     SW.Flush()
                     '		///////////接收应答////////////////
@@ -345,6 +358,7 @@ Public Class TCP_ToolPort
                     ' keeps only the last two digits of the year. DayOfWeek runs from 0 for Sunday
                     ' to 6 for Saturday.
                     SD = "WRT " & dt.Year Mod 100 & " " & dt.Month & " " & dt.Day & " " & dt.Hour & " " & dt.Minute & " " & dt.Second & " " & CInt(dt.DayOfWeek)
+                    If netStream.DataAvailable Then netStream.Read(New Byte(tcpClient.ReceiveBufferSize - 1) {}, 0, tcpClient.ReceiveBufferSize)
                     SW.WriteLine(SD)
                     SW.Flush()
                     '		///////////接收应答////////////////
@@ -466,6 +480,7 @@ Public Class TCP_ToolPort
                         Case Else
                             Return False
                     End Select
+                    If netStream.DataAvailable Then netStream.Read(New Byte(tcpClient.ReceiveBufferSize - 1) {}, 0, tcpClient.ReceiveBufferSize)
                     SW.WriteLine(SD)
                     SW.Flush()
                     '		///////////接收应答////////////////
@@ -573,6 +588,7 @@ Public Class TCP_ToolPort
                         Case Else
                             Return False
                     End Select
+                    If netStream.DataAvailable Then netStream.Read(New Byte(tcpClient.ReceiveBufferSize - 1) {}, 0, tcpClient.ReceiveBufferSize)
                     SW.WriteLine(SD)
                     SW.Flush()
                     '		///////////接收应答////////////////
@@ -683,6 +699,7 @@ Public Class TCP_ToolPort
                         Case Else
                             Return False
                     End Select
+                    If netStream.DataAvailable Then netStream.Read(New Byte(tcpClient.ReceiveBufferSize - 1) {}, 0, tcpClient.ReceiveBufferSize)
                     SW.WriteLine(SD)
                     SW.Flush()
                     '		///////////接收应答////////////////
@@ -791,6 +808,7 @@ Public Class TCP_ToolPort
                         Case Else
                             Return False
                     End Select
+                    If netStream.DataAvailable Then netStream.Read(New Byte(tcpClient.ReceiveBufferSize - 1) {}, 0, tcpClient.ReceiveBufferSize)
                     SW.WriteLine(SD)
                     SW.Flush()
                     '		///////////接收应答////////////////
@@ -885,6 +903,7 @@ Public Class TCP_ToolPort
                         Case Else
                             Return False
                     End Select
+                    If netStream.DataAvailable Then netStream.Read(New Byte(tcpClient.ReceiveBufferSize - 1) {}, 0, tcpClient.ReceiveBufferSize)
                     SW.WriteLine(SD)
                     SW.Flush()
                     '		///////////接收应答////////////////
@@ -978,6 +997,7 @@ Public Class TCP_ToolPort
                         Case Else
                             Return False
                     End Select
+                    If netStream.DataAvailable Then netStream.Read(New Byte(tcpClient.ReceiveBufferSize - 1) {}, 0, tcpClient.ReceiveBufferSize)
                     SW.WriteLine(SD)
                     SW.Flush()
                     ' Data is resized and zeroed on every attempt, before the reply is read. After
@@ -1080,6 +1100,7 @@ Public Class TCP_ToolPort
                         Case Else
                             Return False
                     End Select
+                    If netStream.DataAvailable Then netStream.Read(New Byte(tcpClient.ReceiveBufferSize - 1) {}, 0, tcpClient.ReceiveBufferSize)
                     SW.WriteLine(SD)
                     SW.Flush()
                     '		///////////接收应答////////////////
@@ -1168,6 +1189,7 @@ Public Class TCP_ToolPort
                     For i As Integer = 0 To WData.Length - 1
                         SD = SD & " " & WData(i)
                     Next
+                    If netStream.DataAvailable Then netStream.Read(New Byte(tcpClient.ReceiveBufferSize - 1) {}, 0, tcpClient.ReceiveBufferSize)
                     SW.WriteLine(SD)
                     SW.Flush()
                     '		///////////接收应答////////////////
