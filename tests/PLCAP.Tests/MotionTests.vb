@@ -269,15 +269,18 @@ Public Class MotionTests
         End Try
     End Sub
 
-    <Fact>
-    Public Sub PointRunOfALineEndsOnlyWhenEveryListedAxisIsThere()
-        Dim A = Ready(2, 0), B = Ready(3, 0)
-        A.DotPosition(4) = 0
+    <Theory>
+    <InlineData(2)>
+    <InlineData(5)>
+    Public Sub PointRunOfALineEndsOnlyWhenEveryListedAxisIsThere(Count As Integer)
+        ' Axes 2 on, all at point 4 but the last one, whose point 4 is at 10.
+        Dim Axes = Enumerable.Range(2, Count).Select(Function(n) Ready(n, 0)).ToArray()
+        Dim A = Axes(0), B = Axes(Count - 1)
+        For Each X In Axes : X.DotPosition(4) = 0 : Next
         B.DotPosition(4) = 10
-        ' What the two-axis DotMove leaves on A for point 4.
-        A.Vector_AxisList(4, 0) = CShort(A.Num)
-        A.Vector_AxisList(4, 1) = CShort(B.Num)
-        A.Vector_Num(4) = 1
+        ' What the DotMove of these axes leaves on A for point 4.
+        For j = 0 To Count - 1 : A.Vector_AxisList(4, j) = CShort(Axes(j).Num) : Next
+        A.Vector_Num(4) = CShort(Count - 1)
         A.DotRun(4) = True
         Try
             Threading.Thread.Sleep(100)
@@ -303,6 +306,23 @@ Public Class MotionTests
         Assert.True(WaitFor(Function() Z3.On AndAlso Not PLC.DotBusy, 5000))
         Assert.False(Z1.On OrElse Z2.On)
         Assert.Equal(15, A.Position)
+    End Sub
+
+    <Fact>
+    Public Sub PointRunDroppedMidMoveLetsTheNextPointRunStart()
+        Dim X = Ready(2, 0), Y = Ready(3, 0), C = Ready(4, 0)
+        X.DotPosition(7) = 1000
+        X.DotMaxVel(7) = 100
+        Dim Z As New Cylinder, EN As Boolean = True
+        PLC.DotBusy = False
+        Up(Sub() Wmx_Controler.Dot_Run(X, Y, C, Z, False, CUShort(7), EN, True))
+        Try
+            Assert.True(WaitFor(Function() PLC.DotBusy AndAlso X(False), 5000))
+            EN = False
+            Assert.True(WaitFor(Function() Not PLC.DotBusy))
+        Finally
+            X(False) = False
+        End Try
     End Sub
 
     <Fact>

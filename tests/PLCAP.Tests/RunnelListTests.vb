@@ -10,5 +10,8 @@ Public Class RunnelListTests
         Dim E As New RunnelList(Of String)(3)
         E.Insert(0, "a")
         Assert.Equal({"a"}, E.ToArray())
+
+        Assert.True(L.Remove("x"))
+        Assert.Equal({"c", "d"}, L.ToArray())
     End Sub
 End Class
