@@ -1,5 +1,4 @@
 Imports AdvMot = WMX3ApiCLR.AdvMotion
-Imports BRANORIASystemErrorCode = WMX3ApiCLR.ErrorCode
 
 Imports WMX3ApiCLR
 
