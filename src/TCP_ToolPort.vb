@@ -8,8 +8,6 @@ Imports System.Threading
 ''' answered by one reply line. Every command method takes the Busy flag and tries up to LetCount +
 ''' 1 times. It sets ALM False once a reply is accepted and True when all attempts fail, the link is
 ''' down, or an exception occurs.
-''' Before each send it drops any late reply that is still waiting, so that reply is not taken as
-''' the answer to the new command.
 ''' </summary>
 Public Class TCP_ToolPort
     Implements IDisposable
@@ -132,6 +130,13 @@ Public Class TCP_ToolPort
         End If
     End Function
     ''' <summary>
+    ''' Drops a late reply to an earlier attempt that is still waiting, so it is not taken as the
+    ''' answer to the command about to be sent.
+    ''' </summary>
+    Private Sub DropLateReply()
+        If netStream.DataAvailable Then netStream.Read(New Byte(tcpClient.ReceiveBufferSize - 1) {}, 0, tcpClient.ReceiveBufferSize)
+    End Sub
+    ''' <summary>
     ''' Waits for one reply line. It returns False on timeout, on a dropped connection, on an empty
     ''' line or end of stream, and on any exception. Callers treat each of these as a failed attempt
     ''' and send the command again.
@@ -195,7 +200,7 @@ Public Class TCP_ToolPort
                 '		///////////发送报文////////////////
                 For LetTic = 0 To LetCount
                     SD = "?M"
-                    If netStream.DataAvailable Then netStream.Read(New Byte(tcpClient.ReceiveBufferSize - 1) {}, 0, tcpClient.ReceiveBufferSize)
+                    DropLateReply()
                     SW.WriteLine(SD)
                     SW.Flush()
                     '		///////////接收应答////////////////
@@ -251,7 +256,7 @@ Public Class TCP_ToolPort
                 '		///////////发送报文////////////////
                 For LetTic = 0 To LetCount
                     SD = "?E"
-                    If netStream.DataAvailable Then netStream.Read(New Byte(tcpClient.ReceiveBufferSize - 1) {}, 0, tcpClient.ReceiveBufferSize)
+                    DropLateReply()
                     SW.WriteLine(SD)
                     SW.Flush()
                     '		///////////接收应答////////////////
@@ -303,7 +308,7 @@ Public Class TCP_ToolPort
                     ' CInt(True) is -1 in Visual Basic, so Abs turns True into "M1" and False into
                     ' "M0".
                     SD = "M" & Math.Abs(CInt(State))
-                    If netStream.DataAvailable Then netStream.Read(New Byte(tcpClient.ReceiveBufferSize - 1) {}, 0, tcpClient.ReceiveBufferSize)
+                    DropLateReply()
                     SW.WriteLine(SD)
                     SW.Flush()
                     '		///////////接收应答////////////////
@@ -358,7 +363,7 @@ Public Class TCP_ToolPort
                     ' keeps only the last two digits of the year. DayOfWeek runs from 0 for Sunday
                     ' to 6 for Saturday.
                     SD = "WRT " & dt.Year Mod 100 & " " & dt.Month & " " & dt.Day & " " & dt.Hour & " " & dt.Minute & " " & dt.Second & " " & CInt(dt.DayOfWeek)
-                    If netStream.DataAvailable Then netStream.Read(New Byte(tcpClient.ReceiveBufferSize - 1) {}, 0, tcpClient.ReceiveBufferSize)
+                    DropLateReply()
                     SW.WriteLine(SD)
                     SW.Flush()
                     '		///////////接收应答////////////////
@@ -480,7 +485,7 @@ Public Class TCP_ToolPort
                         Case Else
                             Return False
                     End Select
-                    If netStream.DataAvailable Then netStream.Read(New Byte(tcpClient.ReceiveBufferSize - 1) {}, 0, tcpClient.ReceiveBufferSize)
+                    DropLateReply()
                     SW.WriteLine(SD)
                     SW.Flush()
                     '		///////////接收应答////////////////
@@ -588,7 +593,7 @@ Public Class TCP_ToolPort
                         Case Else
                             Return False
                     End Select
-                    If netStream.DataAvailable Then netStream.Read(New Byte(tcpClient.ReceiveBufferSize - 1) {}, 0, tcpClient.ReceiveBufferSize)
+                    DropLateReply()
                     SW.WriteLine(SD)
                     SW.Flush()
                     '		///////////接收应答////////////////
@@ -699,7 +704,7 @@ Public Class TCP_ToolPort
                         Case Else
                             Return False
                     End Select
-                    If netStream.DataAvailable Then netStream.Read(New Byte(tcpClient.ReceiveBufferSize - 1) {}, 0, tcpClient.ReceiveBufferSize)
+                    DropLateReply()
                     SW.WriteLine(SD)
                     SW.Flush()
                     '		///////////接收应答////////////////
@@ -808,7 +813,7 @@ Public Class TCP_ToolPort
                         Case Else
                             Return False
                     End Select
-                    If netStream.DataAvailable Then netStream.Read(New Byte(tcpClient.ReceiveBufferSize - 1) {}, 0, tcpClient.ReceiveBufferSize)
+                    DropLateReply()
                     SW.WriteLine(SD)
                     SW.Flush()
                     '		///////////接收应答////////////////
@@ -903,7 +908,7 @@ Public Class TCP_ToolPort
                         Case Else
                             Return False
                     End Select
-                    If netStream.DataAvailable Then netStream.Read(New Byte(tcpClient.ReceiveBufferSize - 1) {}, 0, tcpClient.ReceiveBufferSize)
+                    DropLateReply()
                     SW.WriteLine(SD)
                     SW.Flush()
                     '		///////////接收应答////////////////
@@ -997,7 +1002,7 @@ Public Class TCP_ToolPort
                         Case Else
                             Return False
                     End Select
-                    If netStream.DataAvailable Then netStream.Read(New Byte(tcpClient.ReceiveBufferSize - 1) {}, 0, tcpClient.ReceiveBufferSize)
+                    DropLateReply()
                     SW.WriteLine(SD)
                     SW.Flush()
                     ' Data is resized and zeroed on every attempt, before the reply is read. After
@@ -1100,7 +1105,7 @@ Public Class TCP_ToolPort
                         Case Else
                             Return False
                     End Select
-                    If netStream.DataAvailable Then netStream.Read(New Byte(tcpClient.ReceiveBufferSize - 1) {}, 0, tcpClient.ReceiveBufferSize)
+                    DropLateReply()
                     SW.WriteLine(SD)
                     SW.Flush()
                     '		///////////接收应答////////////////
@@ -1189,7 +1194,7 @@ Public Class TCP_ToolPort
                     For i As Integer = 0 To WData.Length - 1
                         SD = SD & " " & WData(i)
                     Next
-                    If netStream.DataAvailable Then netStream.Read(New Byte(tcpClient.ReceiveBufferSize - 1) {}, 0, tcpClient.ReceiveBufferSize)
+                    DropLateReply()
                     SW.WriteLine(SD)
                     SW.Flush()
                     '		///////////接收应答////////////////
