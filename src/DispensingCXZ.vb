@@ -50,14 +50,13 @@ Public Class DispensingCXZ
     End Sub
 
     Public Sub Close()
+        If Closed Then Return
         ClearPath()
-        If Not Closed Then
-            Closed = True
-            OpenCount -= 1
-            If OpenCount = 0 Then
-                AdvancedMotion.Dispose()
-                AdvancedMotion = Nothing
-            End If
+        Closed = True
+        OpenCount -= 1
+        If OpenCount = 0 Then
+            AdvancedMotion.Dispose()
+            AdvancedMotion = Nothing
         End If
     End Sub
 

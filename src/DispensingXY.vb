@@ -40,10 +40,10 @@ Public Class DispensingXY
     End Sub
 
     Public Sub Close()
+        If Closed Then Return
         ClearPath()
         ' Clears the path before the shared AdvancedMotion is disposed, since ClearPath still uses
         ' it.
-        If Closed Then Return
         Closed = True
         OpenCount -= 1
         If OpenCount = 0 Then

@@ -63,12 +63,11 @@ Public Class DispensingXYZ
     ''' Stops and clears the path, then disposes the shared AdvancedMotion when no other instance is open.
     ''' </summary>
     Public Sub Close()
-        ClearPath()
         If Closed Then Return
+        ClearPath()
         Closed = True
         OpenCount -= 1
-        If OpenCount <= 0 Then
-            OpenCount = 0
+        If OpenCount = 0 Then
             AdvancedMotion.Dispose()
             AdvancedMotion = Nothing
         End If
