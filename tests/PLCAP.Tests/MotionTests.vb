@@ -273,7 +273,7 @@ Public Class MotionTests
     <InlineData(2)>
     <InlineData(5)>
     Public Sub PointRunOfALineEndsOnlyWhenEveryListedAxisIsThere(Count As Integer)
-        ' Axes 2 on, all at point 4 but the last one, whose point 4 is at 10.
+        ' Count axes from axis 2, all standing at their point 4 except the last, whose point 4 is at 10.
         Dim Axes = Enumerable.Range(2, Count).Select(Function(n) Ready(n, 0)).ToArray()
         Dim A = Axes(0), B = Axes(Count - 1)
         For Each X In Axes : X.DotPosition(4) = 0 : Next
