@@ -192,8 +192,9 @@ Public Class MotionTests
             A.JOG_N = False
             Assert.True(WaitFor(Function() Not A(False) AndAlso Not B(False) AndAlso Not C(False)))
             Assert.InRange(B.Position, -60, -5)
-            Assert.InRange(C.Position - B.Position, -0.01, 0.01)
-            Assert.InRange(A.Position - B.Position, -0.02, 0.01)
+            ' The axes are stopped one after another; at 100 mm/s, 0.1 allows 1 ms between them.
+            Assert.InRange(C.Position - B.Position, -0.1, 0.1)
+            Assert.InRange(A.Position - B.Position, -0.11, 0.1)
         Finally
             A.Jog_Link_Axis.Clear()
         End Try
