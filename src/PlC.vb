@@ -808,6 +808,11 @@ Partial Public Class PLC
     End Enum
     Private Shared RunStateT As Long
     ''' <summary>
+    ''' Taken while the run state and RunStateT are read and moved together, by the RunState setter
+    ''' and by StandbyEx, so the two never book the same stretch.
+    ''' </summary>
+    Private Shared ReadOnly RunStateLock As New Object
+    ''' <summary>
     ''' 运行状态
     ''' </summary>
     ''' <returns></returns>
@@ -818,37 +823,37 @@ Partial Public Class PLC
             Return CType(SaveBase.ReadByte(&H659212), RunStateType)
         End Get
         Set(value As RunStateType)
-            ' Only a real change does anything. The task books the time since RunStateT, the
-            ' booking point it shares with StandbyEx, to the production log under the state
-            ' being left. For example, RunStateT = 10,000 with St at 13,500 logs 3,500 ms. The
-            ' new state is written below without waiting for the task, and database errors are
-            ' dropped.
+            ' Only a real change does anything. The time since RunStateT, the booking point it
+            ' shares with StandbyEx, is taken at the change and booked by the task to the
+            ' production log under the state being left; the point moves to the change whatever
+            ' that state was. For example, RunStateT = 10,000 with St at 13,500 logs 3,500 ms. The
+            ' task only writes the log, and database errors are dropped.
             If RunState <> value Then
-                Dim OldState As RunStateType = RunState
+                Dim OldState As RunStateType, RunT As Long
+                SyncLock RunStateLock
+                    OldState = RunState
+                    Dim RunTEN As Long = St.ElapsedMilliseconds
+                    RunT = RunTEN - RunStateT
+                    RunStateT = RunTEN
+                    SaveBase.Write(&H659212, CByte(value))
+                End SyncLock
                 Task.Run(
                     Sub()
                         Using PU As New ProduceLog_db("ProduceLog", 0)
                             Try
                                 Select Case OldState
                                     Case RunStateType.Run_Up_Wait
-                                        Dim RunTEN As Long = St.ElapsedMilliseconds
-                                        PU.Update(RunTEN - RunStateT, ProduceLog_db.ProduceLogType.Up)
-                                        RunStateT = RunTEN
+                                        PU.Update(RunT, ProduceLog_db.ProduceLogType.Up)
                                     Case RunStateType.Run_Down_Wait
-                                        Dim RunTEN As Long = St.ElapsedMilliseconds
-                                        PU.Update(RunTEN - RunStateT, ProduceLog_db.ProduceLogType.Down)
-                                        RunStateT = RunTEN
+                                        PU.Update(RunT, ProduceLog_db.ProduceLogType.Down)
                                     Case RunStateType.Run
-                                        Dim RunTEN As Long = St.ElapsedMilliseconds
-                                        PU.Update(RunTEN - RunStateT, ProduceLog_db.ProduceLogType.Run)
-                                        RunStateT = RunTEN
+                                        PU.Update(RunT, ProduceLog_db.ProduceLogType.Run)
                                 End Select
                             Catch ex As Exception
 
                             End Try
                         End Using
                     End Sub)
-                SaveBase.Write(&H659212, CByte(value))
             End If
         End Set
     End Property
@@ -1696,29 +1701,31 @@ Partial Public Class PLC
             Task.Run(
                 Sub()
                     Try
-                        Select Case RunState
-                            Case RunStateType.Run_Up_Wait
-                                Dim PU As New ProduceLog_db("ProduceLog", 0)
-                                Dim RunTEN As Long = St.ElapsedMilliseconds
-                                PU.Update(RunTEN - RunStateT, ProduceLog_db.ProduceLogType.Up)
-                                PU.Dispose()
-                                RunStateT = RunTEN
-                            Case RunStateType.Run_Down_Wait
-                                Dim PU As New ProduceLog_db("ProduceLog", 0)
-                                Dim RunTEN As Long = St.ElapsedMilliseconds
-                                PU.Update(RunTEN - RunStateT, ProduceLog_db.ProduceLogType.Down)
-                                PU.Dispose()
-                                RunStateT = RunTEN
-                            Case RunStateType.Run
-                                Dim PU As New ProduceLog_db("ProduceLog", 0)
-                                Dim RunTEN As Long = St.ElapsedMilliseconds
-                                PU.Update(RunTEN - RunStateT, ProduceLog_db.ProduceLogType.Run)
-                                PU.Dispose()
-                                RunStateT = RunTEN
-                            Case Else
-                                SaveBase.ProduceLogUpdata = True
-                                RunStateT = St.ElapsedMilliseconds
-                        End Select
+                        SyncLock RunStateLock
+                            Select Case RunState
+                                Case RunStateType.Run_Up_Wait
+                                    Dim PU As New ProduceLog_db("ProduceLog", 0)
+                                    Dim RunTEN As Long = St.ElapsedMilliseconds
+                                    PU.Update(RunTEN - RunStateT, ProduceLog_db.ProduceLogType.Up)
+                                    PU.Dispose()
+                                    RunStateT = RunTEN
+                                Case RunStateType.Run_Down_Wait
+                                    Dim PU As New ProduceLog_db("ProduceLog", 0)
+                                    Dim RunTEN As Long = St.ElapsedMilliseconds
+                                    PU.Update(RunTEN - RunStateT, ProduceLog_db.ProduceLogType.Down)
+                                    PU.Dispose()
+                                    RunStateT = RunTEN
+                                Case RunStateType.Run
+                                    Dim PU As New ProduceLog_db("ProduceLog", 0)
+                                    Dim RunTEN As Long = St.ElapsedMilliseconds
+                                    PU.Update(RunTEN - RunStateT, ProduceLog_db.ProduceLogType.Run)
+                                    PU.Dispose()
+                                    RunStateT = RunTEN
+                                Case Else
+                                    SaveBase.ProduceLogUpdata = True
+                                    RunStateT = St.ElapsedMilliseconds
+                            End Select
+                        End SyncLock
 
                     Catch ex As Exception
 
