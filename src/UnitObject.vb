@@ -227,9 +227,10 @@ Public NotInheritable Class UnitObject
                     Ls1.U = B.Length
                     Ls.AddRange(Ls1.Bytes)
                     Ls.AddRange(B)
-                    ' The throw comes before the SaveBase write and the catch swallows it, so an
-                    ' oversized payload leaves the stored copy and ReadUpdate unchanged.
-                    If B.Length > &H4E20 Then Throw New ArgumentException("UnitObject序列化时字节数量超过最大限制")
+                    ' The block holds 4 bytes of flags and length before the payload. The throw
+                    ' comes before the SaveBase write and the catch swallows it, so an oversized
+                    ' payload leaves the stored copy and ReadUpdate unchanged.
+                    If B.Length > &H4E20 - 4 Then Throw New ArgumentException("UnitObject序列化时字节数量超过最大限制")
                 Else
                     Ls1.U = 0
                     Ls.AddRange(Ls1.Bytes)

@@ -104,6 +104,15 @@ Public Class PlcTests
             Assert.True(PLC.Runing())
             UnitObject.Read(0)
             Assert.Equal("glue", PLC.UnitObj(0).Remarks)
+
+            ' A payload 2 bytes too long for the block behind the 4 bytes of flags and length is
+            ' refused and leaves unit 1's flags as they are.
+            PLC.SaveBase.Write(&HA0490 + &H4E20, 0US)
+            Dim Size = Serialize(PLC.UnitObj(0)).Length
+            PLC.UnitObj(0).Remarks = "glue" & New String("g"c, &H4E20 - 2 - Size)
+            Assert.True(WaitFor(Function() Not UnitObject.WriteUpdate(0)))
+            Assert.Equal(0US, PLC.SaveBase.ReadUInt16(&HA0490 + &H4E20))
+            Assert.False(UnitObject.ReadUpdate(0))
         Finally
             UnitObject.UserCount = 0
             PLC.UnitObj(0) = Nothing
