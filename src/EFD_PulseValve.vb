@@ -154,11 +154,11 @@ Public Class EFD_PulseValve
             ' until its window ends and then sends again.
             If Me.Ack_Str.Contains("<?") Then Return False
             If Me.Ack_Str.Contains("<3") = False Then Return False
-            ' One CRLF only shows that at least one line has ended. A multi-line reply may still
-            ' be arriving when this check passes.
-            If Me.Ack_Str.Contains(vbCrLf) = False Then Return False
+            ' A reply ends with an empty line, CR LF CR LF; a multi-line reply that is still
+            ' arriving is not taken.
+            If Me.Ack_Str.EndsWith(vbCrLf & vbCrLf) = False Then Return False
             ' This drops the first 2 and the last 4 characters. For a 10-character reply, Data is
-            ' characters 2 to 5. Shorter replies give an empty Data and still count as accepted.
+            ' characters 2 to 5.
             If Me.Ack_Str.Length >= 6 Then Data = Me.Ack_Str.Substring(2, Me.Ack_Str.Length - 6) Else Data = ""
             Return True
         Catch ex As Exception
@@ -193,13 +193,14 @@ Public Class EFD_PulseValve
                 Loop
                 St.Reset()
                 St.Start()
-                ' Ack_Str is cleared once per call, not once per attempt.
+                ' Ack_Str is cleared again before each attempt, so a retry reads only the
+                ' reply to its own send.
                 Ack_Str = ""
                 Command = "rdr1" + vbCrLf
                 ' Each pass is one attempt: clear the driver buffers, send, wait Delay, then poll
                 ' up to ReturnDelay times.
                 For i As Integer = 0 To RepeatCount
-                    Me.DiscardInBuffer()
+                    Me.DiscardInBuffer() : Ack_Str = ""
                     Me.DiscardOutBuffer()
                     Me.Write(Command)
                     Thread.Sleep(Delay)
@@ -322,7 +323,7 @@ Public Class EFD_PulseValve
                 Ack_Str = ""
                 Command = "<3rhtr" + vbCrLf
                 For i As Integer = 0 To RepeatCount
-                    Me.DiscardInBuffer()
+                    Me.DiscardInBuffer() : Ack_Str = ""
                     Me.DiscardOutBuffer()
                     Me.Write(Command)
                     Thread.Sleep(Delay)
@@ -397,7 +398,7 @@ Public Class EFD_PulseValve
                 Ack_Str = ""
                 Command = "arst" + vbCrLf
                 For i As Integer = 0 To RepeatCount
-                    Me.DiscardInBuffer()
+                    Me.DiscardInBuffer() : Ack_Str = ""
                     Me.DiscardOutBuffer()
                     Me.Write(Command)
                     Thread.Sleep(Delay)
@@ -452,7 +453,7 @@ Public Class EFD_PulseValve
                 Ack_Str = ""
                 Command = CType(Value, UInt32) & "drv1" & vbCrLf
                 For i As Integer = 0 To RepeatCount
-                    Me.DiscardInBuffer()
+                    Me.DiscardInBuffer() : Ack_Str = ""
                     Me.DiscardOutBuffer()
                     Me.Write(Command)
                     Thread.Sleep(Delay)
@@ -521,7 +522,7 @@ Public Class EFD_PulseValve
                 Ack_Str = ""
                 Command = Strings.Format(CType(Value, UInt32), "####0000") & "dcn1" & vbCrLf
                 For i As Integer = 0 To RepeatCount
-                    Me.DiscardInBuffer()
+                    Me.DiscardInBuffer() : Ack_Str = ""
                     Me.DiscardOutBuffer()
                     Me.Write(Command)
                     Thread.Sleep(Delay)
@@ -581,7 +582,7 @@ Public Class EFD_PulseValve
                 Ack_Str = ""
                 Command = Strings.Format(Int(Value), "####0000") & "." & Strings.Format((Value - Int(Value)) * 100, "##00") & "ont1" & vbCrLf
                 For i As Integer = 0 To RepeatCount
-                    Me.DiscardInBuffer()
+                    Me.DiscardInBuffer() : Ack_Str = ""
                     Me.DiscardOutBuffer()
                     Me.Write(Command)
                     Thread.Sleep(Delay)
@@ -637,7 +638,7 @@ Public Class EFD_PulseValve
                 Ack_Str = ""
                 Command = Strings.Format(Int(Value), "####0000") & "." & Strings.Format((Value - Int(Value)) * 100, "##00") & "oft1" & vbCrLf
                 For i As Integer = 0 To RepeatCount
-                    Me.DiscardInBuffer()
+                    Me.DiscardInBuffer() : Ack_Str = ""
                     Me.DiscardOutBuffer()
                     Me.Write(Command)
                     Thread.Sleep(Delay)
@@ -695,7 +696,7 @@ Public Class EFD_PulseValve
                 ' "1cycl" for True and "0cycl" for False.
                 Command = Math.Abs(CType(Value, Int32)) & "cycl" & vbCrLf
                 For i As Integer = 0 To RepeatCount
-                    Me.DiscardInBuffer()
+                    Me.DiscardInBuffer() : Ack_Str = ""
                     Me.DiscardOutBuffer()
                     Me.Write(Command)
                     Thread.Sleep(Delay)
@@ -756,7 +757,7 @@ Public Class EFD_PulseValve
                 ' True sends "1dpwr" and False sends "0dpwr".
                 Command = Math.Abs(CType(Value, Int32)) & "dpwr" & vbCrLf
                 For i As Integer = 0 To RepeatCount
-                    Me.DiscardInBuffer()
+                    Me.DiscardInBuffer() : Ack_Str = ""
                     Me.DiscardOutBuffer()
                     Me.Write(Command)
                     Thread.Sleep(Delay)
@@ -815,7 +816,7 @@ Public Class EFD_PulseValve
                 Ack_Str = ""
                 Command = CType(Value, UInt32) & "chtr" & vbCrLf
                 For i As Integer = 0 To RepeatCount
-                    Me.DiscardInBuffer()
+                    Me.DiscardInBuffer() : Ack_Str = ""
                     Me.DiscardOutBuffer()
                     Me.Write(Command)
                     Thread.Sleep(Delay)
@@ -880,7 +881,7 @@ Public Class EFD_PulseValve
                 Ack_Str = ""
                 Command = Strings.Format(Int(Value), "###000") & "." & Strings.Format((Value - Int(Value)) * 10, "#0") & "stmp" & vbCrLf
                 For i As Integer = 0 To RepeatCount
-                    Me.DiscardInBuffer()
+                    Me.DiscardInBuffer() : Ack_Str = ""
                     Me.DiscardOutBuffer()
                     Me.Write(Command)
                     Thread.Sleep(Delay)
@@ -938,7 +939,7 @@ Public Class EFD_PulseValve
                 Ack_Str = ""
                 Command = Strings.Format(CType(Value, UInt32), "###000") & "strk" & vbCrLf
                 For i As Integer = 0 To RepeatCount
-                    Me.DiscardInBuffer()
+                    Me.DiscardInBuffer() : Ack_Str = ""
                     Me.DiscardOutBuffer()
                     Me.Write(Command)
                     Thread.Sleep(Delay)
@@ -996,7 +997,7 @@ Public Class EFD_PulseValve
                 Ack_Str = ""
                 Command = Strings.Format(CType(Value, UInt32), "###000") & "volp" & vbCrLf
                 For i As Integer = 0 To RepeatCount
-                    Me.DiscardInBuffer()
+                    Me.DiscardInBuffer() : Ack_Str = ""
                     Me.DiscardOutBuffer()
                     Me.Write(Command)
                     Thread.Sleep(Delay)
@@ -1055,7 +1056,7 @@ Public Class EFD_PulseValve
                 Ack_Str = ""
                 Command = Strings.Format(CType(Value, UInt32), "####0000") & "opnt" & vbCrLf
                 For i As Integer = 0 To RepeatCount
-                    Me.DiscardInBuffer()
+                    Me.DiscardInBuffer() : Ack_Str = ""
                     Me.DiscardOutBuffer()
                     Me.Write(Command)
                     Thread.Sleep(Delay)
@@ -1116,7 +1117,7 @@ Public Class EFD_PulseValve
                 Ack_Str = ""
                 Command = Strings.Format(CType(Value, UInt32), "####0000") & "clst" & vbCrLf
                 For i As Integer = 0 To RepeatCount
-                    Me.DiscardInBuffer()
+                    Me.DiscardInBuffer() : Ack_Str = ""
                     Me.DiscardOutBuffer()
                     Me.Write(Command)
                     Thread.Sleep(Delay)

@@ -257,7 +257,23 @@ Public Class SerialDeviceTests
             Assert.Equal(EFD_PulseValve.HeaterStatusType.无效, Valve.HeaterStatus)
             Valve.SerialPort_Close()
         End Using
+        ' A reply that arrives a byte at a time is read once it is whole.
+        Using Ctl = Route(New SlowEfd, 81)
+            Ctl.HeaterTemperature = 44.5
+            Dim Valve As New EFD_PulseValve(81)
+            Assert.True(Valve.SerialPort_Open())
+            Assert.True(Valve.ReadyHeaterStatus())
+            Assert.Equal(44.5, Valve.Temperature)
+            Valve.SerialPort_Close()
+        End Using
     End Sub
+
+    Private Class SlowEfd
+        Inherits EfdController
+        Public Sub New()
+            ByteTime = 2
+        End Sub
+    End Class
 
     <Fact>
     Public Sub ProportionalValveReadsAndWritesSetPointAndParameters()
