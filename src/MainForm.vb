@@ -206,10 +206,12 @@ Public Class MainForm
             MsgBox(ex.ToString)
         Finally
             ' A set save flag for the current program consumes the flag and closes the form
-            ' instead of restarting the timer, so no further ticks run.
+            ' instead of restarting the timer, so no further ticks run. A close that an auto mode
+            ' cancels clears CloseP, and the timer goes on.
             If PLC.SaveBase(PLC.ProgramNum) Then '保存
                 PLC.SaveBase(PLC.ProgramNum) = False
                 Call CloseProgram()
+                If Not CloseP Then Timer1.Start()
             Else
                 Timer1.Start()
             End If
