@@ -61,8 +61,9 @@ Public Class FP_Server
                 Ack_Str = Me.ReadLine
                 If Ack_Str.Length > 0 Then
                     Busy = True
-                    Execute()
+                    ' Cleared before the reply, so the reply that Execute writes goes out whole.
                     DiscardOutBuffer()
+                    Execute()
                     Ack_Str = ""
                     Busy = False
                 End If
