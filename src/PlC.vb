@@ -837,26 +837,30 @@ Partial Public Class PLC
                     RunStateT = RunTEN
                     SaveBase.Write(&H659212, CByte(value))
                 End SyncLock
-                Task.Run(
-                    Sub()
-                        Using PU As New ProduceLog_db("ProduceLog", 0)
-                            Try
-                                Select Case OldState
-                                    Case RunStateType.Run_Up_Wait
-                                        PU.Update(RunT, ProduceLog_db.ProduceLogType.Up)
-                                    Case RunStateType.Run_Down_Wait
-                                        PU.Update(RunT, ProduceLog_db.ProduceLogType.Down)
-                                    Case RunStateType.Run
-                                        PU.Update(RunT, ProduceLog_db.ProduceLogType.Run)
-                                End Select
-                            Catch ex As Exception
-
-                            End Try
-                        End Using
-                    End Sub)
+                Task.Run(Sub() BookRunTime(OldState, RunT))
             End If
         End Set
     End Property
+    ''' <summary>
+    ''' Books RunT ms to the production log under State, for the three states that are booked;
+    ''' database errors are dropped.
+    ''' </summary>
+    Private Shared Sub BookRunTime(State As RunStateType, RunT As Long)
+        Using PU As New ProduceLog_db("ProduceLog", 0)
+            Try
+                Select Case State
+                    Case RunStateType.Run_Up_Wait
+                        PU.Update(RunT, ProduceLog_db.ProduceLogType.Up)
+                    Case RunStateType.Run_Down_Wait
+                        PU.Update(RunT, ProduceLog_db.ProduceLogType.Down)
+                    Case RunStateType.Run
+                        PU.Update(RunT, ProduceLog_db.ProduceLogType.Run)
+                End Select
+            Catch ex As Exception
+
+            End Try
+        End Using
+    End Sub
     Private Shared MyLog_StartHour As Integer = 8
     ''' <summary>
     ''' 跨零点日志开始小时
@@ -1701,31 +1705,21 @@ Partial Public Class PLC
             Task.Run(
                 Sub()
                     Try
+                        ' The state and the time are taken together under the lock; the log is
+                        ' written after it, so the RunState setter never waits on the database.
+                        Dim State As RunStateType, RunT As Long
                         SyncLock RunStateLock
-                            Select Case RunState
-                                Case RunStateType.Run_Up_Wait
-                                    Dim PU As New ProduceLog_db("ProduceLog", 0)
-                                    Dim RunTEN As Long = St.ElapsedMilliseconds
-                                    PU.Update(RunTEN - RunStateT, ProduceLog_db.ProduceLogType.Up)
-                                    PU.Dispose()
-                                    RunStateT = RunTEN
-                                Case RunStateType.Run_Down_Wait
-                                    Dim PU As New ProduceLog_db("ProduceLog", 0)
-                                    Dim RunTEN As Long = St.ElapsedMilliseconds
-                                    PU.Update(RunTEN - RunStateT, ProduceLog_db.ProduceLogType.Down)
-                                    PU.Dispose()
-                                    RunStateT = RunTEN
-                                Case RunStateType.Run
-                                    Dim PU As New ProduceLog_db("ProduceLog", 0)
-                                    Dim RunTEN As Long = St.ElapsedMilliseconds
-                                    PU.Update(RunTEN - RunStateT, ProduceLog_db.ProduceLogType.Run)
-                                    PU.Dispose()
-                                    RunStateT = RunTEN
-                                Case Else
-                                    SaveBase.ProduceLogUpdata = True
-                                    RunStateT = St.ElapsedMilliseconds
-                            End Select
+                            State = RunState
+                            Dim RunTEN As Long = St.ElapsedMilliseconds
+                            RunT = RunTEN - RunStateT
+                            RunStateT = RunTEN
                         End SyncLock
+                        Select Case State
+                            Case RunStateType.Run_Up_Wait, RunStateType.Run_Down_Wait, RunStateType.Run
+                                BookRunTime(State, RunT)
+                            Case Else
+                                SaveBase.ProduceLogUpdata = True
+                        End Select
 
                     Catch ex As Exception
 
