@@ -2,8 +2,8 @@ Imports System.IO.Ports
 Imports System.Threading
 ''' <summary>
 ''' SerialPort subclass for the valve controller. Every command method follows one pattern: take the
-''' Busy lock, clear Ack_Str, send, poll for a reply, retry, set ALM from the outcome, and release
-''' the lock in Finally.
+''' Busy lock; clear Ack_Str, send and poll for a reply at each attempt; set ALM from the outcome,
+''' and release the lock in Finally.
 ''' </summary>
 Public Class EFD_PulseValve
     Inherits SerialPort
@@ -193,12 +193,10 @@ Public Class EFD_PulseValve
                 Loop
                 St.Reset()
                 St.Start()
-                ' Ack_Str is cleared again before each attempt, so a retry reads only the
-                ' reply to its own send.
-                Ack_Str = ""
                 Command = "rdr1" + vbCrLf
-                ' Each pass is one attempt: clear the driver buffers, send, wait Delay, then poll
-                ' up to ReturnDelay times.
+                ' Each pass is one attempt: clear the driver buffers and Ack_Str, so a retry reads
+                ' only the reply to its own send, send, wait Delay, then poll up to ReturnDelay
+                ' times.
                 For i As Integer = 0 To RepeatCount
                     Me.DiscardInBuffer() : Ack_Str = ""
                     Me.DiscardOutBuffer()
@@ -320,7 +318,6 @@ Public Class EFD_PulseValve
                 Loop
                 St.Reset()
                 St.Start()
-                Ack_Str = ""
                 Command = "<3rhtr" + vbCrLf
                 For i As Integer = 0 To RepeatCount
                     Me.DiscardInBuffer() : Ack_Str = ""
@@ -395,7 +392,6 @@ Public Class EFD_PulseValve
                 Loop
                 St.Reset()
                 St.Start()
-                Ack_Str = ""
                 Command = "arst" + vbCrLf
                 For i As Integer = 0 To RepeatCount
                     Me.DiscardInBuffer() : Ack_Str = ""
@@ -450,7 +446,6 @@ Public Class EFD_PulseValve
                 Loop
                 St.Reset()
                 St.Start()
-                Ack_Str = ""
                 Command = CType(Value, UInt32) & "drv1" & vbCrLf
                 For i As Integer = 0 To RepeatCount
                     Me.DiscardInBuffer() : Ack_Str = ""
@@ -519,7 +514,6 @@ Public Class EFD_PulseValve
                 Loop
                 St.Reset()
                 St.Start()
-                Ack_Str = ""
                 Command = Strings.Format(CType(Value, UInt32), "####0000") & "dcn1" & vbCrLf
                 For i As Integer = 0 To RepeatCount
                     Me.DiscardInBuffer() : Ack_Str = ""
@@ -579,7 +573,6 @@ Public Class EFD_PulseValve
                 Loop
                 St.Reset()
                 St.Start()
-                Ack_Str = ""
                 Command = Strings.Format(Int(Value), "####0000") & "." & Strings.Format((Value - Int(Value)) * 100, "##00") & "ont1" & vbCrLf
                 For i As Integer = 0 To RepeatCount
                     Me.DiscardInBuffer() : Ack_Str = ""
@@ -635,7 +628,6 @@ Public Class EFD_PulseValve
                 Loop
                 St.Reset()
                 St.Start()
-                Ack_Str = ""
                 Command = Strings.Format(Int(Value), "####0000") & "." & Strings.Format((Value - Int(Value)) * 100, "##00") & "oft1" & vbCrLf
                 For i As Integer = 0 To RepeatCount
                     Me.DiscardInBuffer() : Ack_Str = ""
@@ -691,7 +683,6 @@ Public Class EFD_PulseValve
                 Loop
                 St.Reset()
                 St.Start()
-                Ack_Str = ""
                 ' True converts to -1 in VB, and Math.Abs turns it into 1. So the command is
                 ' "1cycl" for True and "0cycl" for False.
                 Command = Math.Abs(CType(Value, Int32)) & "cycl" & vbCrLf
@@ -753,7 +744,6 @@ Public Class EFD_PulseValve
                 Loop
                 St.Reset()
                 St.Start()
-                Ack_Str = ""
                 ' True sends "1dpwr" and False sends "0dpwr".
                 Command = Math.Abs(CType(Value, Int32)) & "dpwr" & vbCrLf
                 For i As Integer = 0 To RepeatCount
@@ -813,7 +803,6 @@ Public Class EFD_PulseValve
                 Loop
                 St.Reset()
                 St.Start()
-                Ack_Str = ""
                 Command = CType(Value, UInt32) & "chtr" & vbCrLf
                 For i As Integer = 0 To RepeatCount
                     Me.DiscardInBuffer() : Ack_Str = ""
@@ -878,7 +867,6 @@ Public Class EFD_PulseValve
                 Loop
                 St.Reset()
                 St.Start()
-                Ack_Str = ""
                 Command = Strings.Format(Int(Value), "###000") & "." & Strings.Format((Value - Int(Value)) * 10, "#0") & "stmp" & vbCrLf
                 For i As Integer = 0 To RepeatCount
                     Me.DiscardInBuffer() : Ack_Str = ""
@@ -936,7 +924,6 @@ Public Class EFD_PulseValve
                 Loop
                 St.Reset()
                 St.Start()
-                Ack_Str = ""
                 Command = Strings.Format(CType(Value, UInt32), "###000") & "strk" & vbCrLf
                 For i As Integer = 0 To RepeatCount
                     Me.DiscardInBuffer() : Ack_Str = ""
@@ -994,7 +981,6 @@ Public Class EFD_PulseValve
                 Loop
                 St.Reset()
                 St.Start()
-                Ack_Str = ""
                 Command = Strings.Format(CType(Value, UInt32), "###000") & "volp" & vbCrLf
                 For i As Integer = 0 To RepeatCount
                     Me.DiscardInBuffer() : Ack_Str = ""
@@ -1053,7 +1039,6 @@ Public Class EFD_PulseValve
                 Loop
                 St.Reset()
                 St.Start()
-                Ack_Str = ""
                 Command = Strings.Format(CType(Value, UInt32), "####0000") & "opnt" & vbCrLf
                 For i As Integer = 0 To RepeatCount
                     Me.DiscardInBuffer() : Ack_Str = ""
@@ -1114,7 +1099,6 @@ Public Class EFD_PulseValve
                 Loop
                 St.Reset()
                 St.Start()
-                Ack_Str = ""
                 Command = Strings.Format(CType(Value, UInt32), "####0000") & "clst" & vbCrLf
                 For i As Integer = 0 To RepeatCount
                     Me.DiscardInBuffer() : Ack_Str = ""
