@@ -61,8 +61,8 @@ Public Class FP_Server
                 Ack_Str = Me.ReadLine
                 If Ack_Str.Length > 0 Then
                     Busy = True
-                    ' Cleared before the reply, so the reply that Execute writes goes out whole.
-                    DiscardOutBuffer()
+                    ' Write_Data clears the output buffer before it sends the reply, which then
+                    ' goes out whole.
                     Execute()
                     Ack_Str = ""
                     Busy = False
