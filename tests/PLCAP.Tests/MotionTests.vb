@@ -256,6 +256,8 @@ Public Class MotionTests
             SingleTurn(360)
             Assert.True(Wmx_ControlerBase.PositionQE(A, -360.0))
             Assert.False(Wmx_ControlerBase.PositionQE(A, -350.0))
+            ' A target a hair below 0 wraps to just under a full turn, the point 0 still.
+            Assert.True(Wmx_ControlerBase.PositionQE(A, -0.0005))
 
             ' No turn length known: the position is compared as it is.
             SingleTurn(0)
