@@ -32,5 +32,7 @@ Public Class Module1Tests
         Assert.Equal(10.15, CHData.Dec(11, 1), 6)
         Assert.Equal(16.09, CHData.Add(10.15, 90), 6)
         Assert.Equal(11, CHData.Add(10.15, 1), 6)
+        ' The I/O points count eight bits a channel.
+        Assert.Equal(2.07, Wmx_ControlerBase.CHData.Dec(3, 1), 6)
     End Sub
 End Class
