@@ -236,6 +236,13 @@ Public Class MotionTests
         Up(Sub() Wmx_Controler.ContinueMove_UV(0, X, Y, Lamp, Table, True, False, UV, Running))
         Assert.True(WaitFor(Function() Not Running, 5000))
         Assert.Equal({105.0, 207.0}, {X.Position, Y.Position})
+
+        ' Run dropped while the lamp cures: the lamp goes off and another sequence may start.
+        Table(0).Tim = 500
+        Running = True
+        Assert.True(WaitFor(Function() UV))
+        Running = False
+        Assert.True(WaitFor(Function() Not UV AndAlso Not PLC.DotBusy))
     End Sub
 
     <Fact>
