@@ -189,17 +189,18 @@ Public Class MainForm
                 If Not RunTime.Text = PLC.DoWork.RunTime.ToString & "ms" Then RunTime.Text = PLC.DoWork.RunTime.ToString & "ms"
                 If Not RealTime.Text = PLC.DoWork.RealTime.ToString & "ms" Then RealTime.Text = PLC.DoWork.RealTime.ToString & "ms"
                 If Not Counter.Text = PLC.St.Elapsed.ToString Then Counter.Text = PLC.St.Elapsed.ToString
-                If PLC.Runing Then
-                    ' The status box blinks green and black with the 500 ms pulse.
-                    If PLC.Pulse_500ms Then
-                        If Not RunStates.BackColor = Color.Green Then RunStates.BackColor = Color.Green
-                    Else
-                        If Not RunStates.BackColor = Color.Black Then RunStates.BackColor = Color.Black
-                    End If
+            End If
+            If PLC.Runing Then
+                ' The status box blinks green and black with the 500 ms pulse, and is red once the
+                ' PLC has stopped.
+                If PLC.Pulse_500ms Then
+                    If Not RunStates.BackColor = Color.Green Then RunStates.BackColor = Color.Green
                 Else
-                    If Not RunStates.BackColor = Color.Red Then RunStates.BackColor = Color.Red
-
+                    If Not RunStates.BackColor = Color.Black Then RunStates.BackColor = Color.Black
                 End If
+            Else
+                If Not RunStates.BackColor = Color.Red Then RunStates.BackColor = Color.Red
+
             End If
         Catch ex As Exception
             Call Logger.LogError(ex, "Timer1_Tick")

@@ -66,7 +66,7 @@ Public Class StartTests
             Assert.True(PLC.Runing)
             Assert.True(PLC.ResourceServiceIsOpen)
 
-            Dim Engine As String = "", RunTime As String = "", State As Drawing.Color, GoesOn As Boolean
+            Dim Engine As String = "", RunTime As String = "", State, Stopped As Drawing.Color, GoesOn As Boolean
             WithWindow(Sub(f)
                            Pump(500)
                            Engine = f.EngineStatus.Text
@@ -85,8 +85,14 @@ Public Class StartTests
                            Dim Shown = f.Counter.Text
                            Pump(200)
                            GoesOn = f.Visible AndAlso f.Counter.Text <> Shown
+                           ' A stopped PLC shows red.
+                           PLC.St.Stop()
+                           Pump(100)
+                           Stopped = f.RunStates.BackColor
+                           PLC.St.Start()
                        End Sub)
             Assert.True(GoesOn)
+            Assert.Equal(Drawing.Color.Red, Stopped)
             Assert.Equal("Communicating", Engine)
             Assert.Matches("^[0-9]+ms$", RunTime)
             Assert.Contains(State, {Drawing.Color.Green, Drawing.Color.Black})
