@@ -4020,17 +4020,17 @@ Public Module Module1
                 Dim Value As Integer
                 Select Case Type
                     Case Module1.TIM_Type._10ms
-                        ' Assigning the Double quotient to an Integer rounds half to even. With
-                        ' _10ms, a TimeT of 15 counts as 2 units and 25 also as 2.
-                        Value = TimeT / 10
+                        ' Only whole units count. With _10ms, a TimeT of 15 counts as 1 unit and
+                        ' 25 as 2.
+                        Value = Int(TimeT / 10)
                     Case Module1.TIM_Type._100ms
-                        Value = TimeT / 100
+                        Value = Int(TimeT / 100)
                     Case Module1.TIM_Type._1s
-                        Value = TimeT / 1000
+                        Value = Int(TimeT / 1000)
                     Case Module1.TIM_Type._1min
-                        Value = TimeT / (1000 * 60)
+                        Value = Int(TimeT / (1000 * 60))
                     Case Module1.TIM_Type._1h
-                        Value = TimeT / (1000 * 60 * 60)
+                        Value = Int(TimeT / (1000 * 60 * 60))
                 End Select
                 Select Case Me.Dir
                     Case Module1.Dir._Sub

@@ -39,6 +39,11 @@ Public Class PlcTests
         Assert.True(WaitFor(Function() PLC.R(10.03), 2000))
         Assert.InRange(sw.ElapsedMilliseconds, 450, 1000)
         Assert.Equal(0, PLC.T(0).EV)
+        ' Only whole units count: after 1.5 s a 1 s timer has counted one unit of two.
+        Dim T1 As New Module1.Time With {.Num = 1999, .Type = TIM_Type._1s, .Dir = Module1.Dir._Sub, .Useing = True, .TimeT = 1500}
+        T1.SV = 2 : T1.Start = True
+        T1.Ex()
+        Assert.Equal(1, CInt(T1.EV))
 
         Pulse(10.04)
         Pulse(10.04)
