@@ -233,7 +233,8 @@ Public Class RS485
             ' Example: data "12345678" becomes "56781234" and is read as &H56781234.
             Str_Data = Str4 + Str5 + Str2 + Str3
         End If
-        Data = CDbl("&H" & Str_Data)
+        ' Eight digits are a signed 32-bit value, so "FFFF0131" is -65231.
+        Data = Convert.ToInt32(Str_Data, 16)
         Return True
     End Function
     Private Shared Function CRC_OUT(command As String, Str As String) As Boolean

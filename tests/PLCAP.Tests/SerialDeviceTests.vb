@@ -107,6 +107,10 @@ Public Class SerialDeviceTests
             Assert.Equal(305, Line.Dtc(2).Registers(&H1001))
             Assert.True(Bus.Read_Data(2, &H1001, v, True))
             Assert.Equal(305, v)
+            ' Two registers, the second the high word, give a signed value.
+            Line.Dtc(2).Registers(&H1002) = &HFFFF
+            Assert.True(Bus.Read_Data(2, &H1001, v, False))
+            Assert.Equal(-65231, v)
             Assert.True(Bus.Write_Data_Bit(2, &H814, RS485.Bit_OnOff.To_On))
             Assert.True(Line.Dtc(2).Coils(&H814))
             Line.Dtc(2).Coils(&H81C) = True
