@@ -2529,12 +2529,12 @@ Public Module Module1
         'define the return value.
         Dim retval As Object = Activator.CreateInstance(obj.[GetType]())
 
-        'copy every field.
-        Dim fieldInfos = obj.[GetType]().GetFields(System.Reflection.BindingFlags.Instance Or Reflection.BindingFlags.[Static] Or Reflection.BindingFlags.[Public] Or Reflection.BindingFlags.NonPublic)
-        ' Each field, static ones included, is copied by a recursive call. A field holding
-        ' Nothing, or whose type has no parameterless constructor (arrays among them), throws
-        ' inside the Try and keeps its default in the copy. A reference cycle recurses without
-        ' end.
+        'copy every instance field.
+        Dim fieldInfos = obj.[GetType]().GetFields(System.Reflection.BindingFlags.Instance Or Reflection.BindingFlags.[Public] Or Reflection.BindingFlags.NonPublic)
+        ' Each instance field is copied by a recursive call; shared fields belong to the class
+        ' and are left as they are. A field holding Nothing, or whose type has no parameterless
+        ' constructor (arrays among them), throws inside the Try and keeps its default in the
+        ' copy. A reference cycle recurses without end.
         For Each field In fieldInfos
             Try
                 field.SetValue(retval, DeepCopyByReflect(field.GetValue(obj)))

@@ -35,4 +35,16 @@ Public Class Module1Tests
         ' The I/O points count eight bits a channel.
         Assert.Equal(2.07, Wmx_ControlerBase.CHData.Dec(3, 1), 6)
     End Sub
+
+    Private Class Tally
+        Public Shared Names As New List(Of String)
+        Public Name As String
+    End Class
+
+    <Fact>
+    Public Sub DeepCopyCopiesInstanceFieldsAndLeavesSharedOnes()
+        Dim Names = Tally.Names
+        Assert.Equal("a", DeepCopyByReflect(New Tally With {.Name = "a"}).Name)
+        Assert.Same(Names, Tally.Names)
+    End Sub
 End Class
