@@ -585,8 +585,8 @@ Partial Public Class PLC
             End If
 
             ' ToolPort is built when either a COM number or an IP is set, using COM 0 when
-            ' only the IP is given. The IP must always parse. A COM-only setting with an empty
-            ' IP still reaches the IP check below and ends Init with False.
+            ' only the IP is given. A given IP must parse; a COM-only setting with an empty IP
+            ' opens no listener.
             If PortCOM > 0 Or PortIP <> String.Empty Then
                 ToolPort = New ToolPort(PortCOM)
                 If PortCOM > 0 Then
@@ -605,7 +605,7 @@ Partial Public Class PLC
                 If Net.IPAddress.TryParse(PortIP, ToolPort.IPAdd) Then
                     ToolPort.IPAdd = Net.IPAddress.Parse(PortIP)
                     ToolPort.LoadListen()
-                Else
+                ElseIf PortIP <> String.Empty Then
                     If SysLanguage = LanguageEnum.英文 Then
                         MessageBox.Show("ToolPort IpAddr Invalid", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
                     Else

@@ -166,27 +166,39 @@ Public Class HostLinkTests
 
     <Fact>
     Public Sub ToolPortServesTheHostLinkOverItsSerialPort()
-        StartPlc(Sub() Return)
-        Using Port As New ToolPort(41), Peer = SerialLink(41, AddressOf Port.SerialPort_Open)
-            Assert.Equal("000", Peer.Ask("?E"))
-            ' Channels 100-199 are Y.
-            PLC.X(103.05) = False
-            Assert.Equal("OK", Peer.Ask("ST 10305"))
-            Assert.True(PLC.Y(3.05)) : Assert.False(PLC.X(103.05))
-            Assert.Equal("1", Peer.Ask("RD 10305"))
-            ' STS sets Count bits in a row.
-            PLC.WX(50).U = 0
-            Assert.Equal("OK", Peer.Ask("STS 05003 4"))
-            Assert.Equal(&H78, CInt(PLC.WX(50).U))
-            ' MR addresses the internal relays.
-            PLC.R(1.05) = False
-            Assert.Equal("OK", Peer.Ask("ST MR00105"))
-            Assert.True(PLC.R(1.05))
-            Assert.Equal("1 0", Peer.Ask("RDS MR00105 2"))
-            Assert.Equal("OK", Peer.Ask("WR DM00012 345"))
-            Assert.Equal("00345", Peer.Ask("RD DM12"))
-            Port.SerialPort_Close()
-        End Using
+        ' A serial-only tool port: config.ini gives COM 41 and no IP, and PLC.Init opens it.
+        Dim Ini = IO.Path.GetFullPath("config.ini"), Saved = IO.File.ReadAllBytes(Ini)
+        If PLC.Runing Then PLC.Colse() : PLC.SaveBase = Nothing
+        SetINI("ToolPort", "COM", "41", Ini) : SetINI("ToolPort", "IP", "", Ini)
+        Dim Up = Function()
+                     StartPlc(Sub() Return)
+                     Return True
+                 End Function
+        Try
+            Using Peer = SerialLink(41, Up)
+                Assert.Equal("000", Peer.Ask("?E"))
+                ' Channels 100-199 are Y.
+                PLC.X(103.05) = False
+                Assert.Equal("OK", Peer.Ask("ST 10305"))
+                Assert.True(PLC.Y(3.05)) : Assert.False(PLC.X(103.05))
+                Assert.Equal("1", Peer.Ask("RD 10305"))
+                ' STS sets Count bits in a row.
+                PLC.WX(50).U = 0
+                Assert.Equal("OK", Peer.Ask("STS 05003 4"))
+                Assert.Equal(&H78, CInt(PLC.WX(50).U))
+                ' MR addresses the internal relays.
+                PLC.R(1.05) = False
+                Assert.Equal("OK", Peer.Ask("ST MR00105"))
+                Assert.True(PLC.R(1.05))
+                Assert.Equal("1 0", Peer.Ask("RDS MR00105 2"))
+                Assert.Equal("OK", Peer.Ask("WR DM00012 345"))
+                Assert.Equal("00345", Peer.Ask("RD DM12"))
+            End Using
+        Finally
+            If PLC.Runing Then PLC.Colse()
+            PLC.SaveBase = Nothing
+            IO.File.WriteAllBytes(Ini, Saved)
+        End Try
     End Sub
 
     ''' <summary>An FP frame: the text, its XOR check in hex, CR.</summary>
