@@ -476,7 +476,8 @@ Public Class LEConfocal
                     ' The same file path feeds both the device configuration and the channel
                     ' configuration.
                     Dim sbpath As New System.Text.StringBuilder(ParamfilePath)
-                    LE_LoadDeviceConfigureFromFile(sbpath, m_hDevice)
+                    ' Each load and the enable must succeed (1), or Open gives False.
+                    Dim Loaded As Boolean = LE_LoadDeviceConfigureFromFile(sbpath, m_hDevice) = 1
                     iChannels = LE_GetChannels(m_hDevice)
                     Dim channelArg As Int32 = Channel
                     ' The channel is clamped to 1..iChannels with the upper bound applied first,
@@ -484,12 +485,12 @@ Public Class LEConfocal
                     ' controller becomes 2.
                     If channelArg > iChannels Then channelArg = iChannels
                     If channelArg < 1 Then channelArg = 1
-                    LE_EnableChannel(m_hDevice, channelArg, True)
-                    LE_LoadChannelConfigureFromFile(sbpath, m_hDevice, channelArg, Nothing, Nothing)
+                    Loaded = LE_EnableChannel(m_hDevice, channelArg, True) = 1 And Loaded
+                    Loaded = LE_LoadChannelConfigureFromFile(sbpath, m_hDevice, channelArg, Nothing, Nothing) = 1 And Loaded
 
                     Dim sbLwfile As New System.Text.StringBuilder(lwfilePath)
-                    LE_LoadLWCalibrationData(sbLwfile, m_hDevice, channelArg, Nothing, Nothing)
-                    Return True
+                    Loaded = LE_LoadLWCalibrationData(sbLwfile, m_hDevice, channelArg, Nothing, Nothing) = 1 And Loaded
+                    Return Loaded
                 Else
                     Return False
                 End If

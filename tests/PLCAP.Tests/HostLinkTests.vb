@@ -276,6 +276,9 @@ Public Class HostLinkTests
         LightEConfocal.LEConfocalDLL.SimulatedValue = 12005
         Assert.True(LEConfocal.Init(LEConfocal.DeviceType.以太网))
         Dim Sensor As New LEConfocal(0)
+        IO.File.WriteAllText("sensor.hwcp", "") : IO.File.WriteAllText("sensor.lwc", "")
+        ' Without its calibration file the sensor is not ready.
+        Assert.False(Sensor.Open("sensor.hwcp", "missing.lwc", 2))
         Assert.True(Sensor.Open("sensor.hwcp", "sensor.lwc", 2))
         Assert.True(Sensor.OpenState) : Assert.Equal(2, Sensor.Channels)
         ' The mean is waited for on the channel that captures it.
