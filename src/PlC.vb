@@ -725,20 +725,21 @@ Partial Public Class PLC
             End If
             PLCRun = False
             Run_Stop()
-            ' Spins in 1 ms steps; the loop ends only once DoWork stops being alive.
-            While DoWork.IsAlive
+            ' Spins in 1 ms steps; the loop ends only once DoWork stops being alive. A timer
+            ' that Run never made is not waited for.
+            While DoWork?.IsAlive
                 Threading.Thread.Sleep(1)
             End While
             If RS485.DTC_Count > 0 Or RS485.ST03D_Count > 0 Then
                 ' Each poller's ports are closed only after its thread has ended, so no poll
                 ' is in progress on a port being closed.
-                While RS485_DoWork_Thread.IsAlive
+                While RS485_DoWork_Thread?.IsAlive
                     Threading.Thread.Sleep(1)
                 End While
                 RS485.SerialPort_Close()
             End If
             If PLCAP.ST03D.Count > 0 Then
-                While ST03D_DoWork_Thread.IsAlive
+                While ST03D_DoWork_Thread?.IsAlive
                     Threading.Thread.Sleep(1)
                 End While
                 For i = 0 To PLCAP.ST03D.Count - 1
@@ -746,7 +747,7 @@ Partial Public Class PLC
                 Next
             End If
             If PLCAP.ST06D.Count > 0 Then
-                While ST06D_DoWork_Thread.IsAlive
+                While ST06D_DoWork_Thread?.IsAlive
                     Threading.Thread.Sleep(1)
                 End While
                 For i = 0 To PLCAP.ST06D.Count - 1
@@ -768,7 +769,8 @@ Partial Public Class PLC
             SaveBase.Close()
 
         Catch ex As Exception
-            Return
+            ' The rest of the shutdown is skipped, so the error goes to the log.
+            AddLog(ex.ToString)
         End Try
     End Sub
     ''' <summary>
