@@ -231,6 +231,31 @@ Public Class DispensingTests
     End Sub
 
     <Fact>
+    Public Sub GroupLineFiresItsDistanceValveAndSkipsAValveNotFitted()
+        ' Valve 1 is a distance valve: a 1 mm line with a 5 mm pitch is one pitch, on for its last
+        ' half (Actuate mode 1). There is no valve 2.
+        Dim Head = NewHead(TableMode.XYZ, {0, 1, 2}, "Init Vel:100",
+            "GroupLine END_X:1 Speed:10 ActuateNum:1 Value:5 Extend_F:0 Extend_R:0",
+            "GroupLine END_X:1 Speed:10 ActuateNum:2 Value:5 Extend_F:0 Extend_R:0",
+            "End WaitPos:0")
+        Dim Dv As New DistanceValve With {.Out = New Wmx_Y(483, 90.03), .fFreq_Max = 100}
+        Head.Valve.Add(Dv)
+        Try
+            SetBit(Dv.Out, False)
+            Assert.True(Head.Run(New CCDPosition, New XYPosition, True, True))
+            Dim OnAt As Double = Double.NaN, sw = Stopwatch.StartNew()
+            While Head.Busy AndAlso sw.ElapsedMilliseconds < 5000
+                If Double.IsNaN(OnAt) AndAlso Bit(Dv.Out) Then OnAt = Head.AxisX.Position
+                Thread.Sleep(1)
+            End While
+            Assert.Equal(DJ_ALM.正常, Head.ALM_Code)
+            Assert.InRange(OnAt, 100.3, 100.7)
+        Finally
+            Remove(Head)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub InitSwitchesTheValvesAndOutputsOff()
         Dim Head = NewHead(TableMode.XYZ, {0, 1, 2}, "Init Vel:100")
         Try
