@@ -833,16 +833,23 @@ Partial Public Class PLC
             If RunState <> value Then
                 Dim OldState As RunStateType, RunT As Long
                 SyncLock RunStateLock
-                    OldState = RunState
-                    Dim RunTEN As Long = St.ElapsedMilliseconds
-                    RunT = RunTEN - RunStateT
-                    RunStateT = RunTEN
+                    RunT = TakeRunTime(OldState)
                     SaveBase.Write(&H659212, CByte(value))
                 End SyncLock
                 Task.Run(Sub() BookRunTime(OldState, RunT))
             End If
         End Set
     End Property
+    ''' <summary>
+    ''' Gives the current run state in State and the ms since RunStateT, and moves RunStateT to
+    ''' now. The caller holds RunStateLock.
+    ''' </summary>
+    Private Shared Function TakeRunTime(ByRef State As RunStateType) As Long
+        State = RunState
+        Dim RunTEN As Long = St.ElapsedMilliseconds
+        TakeRunTime = RunTEN - RunStateT
+        RunStateT = RunTEN
+    End Function
     ''' <summary>
     ''' Books RunT ms to the production log under State, for the three states that are booked;
     ''' database errors are dropped.
@@ -1711,10 +1718,7 @@ Partial Public Class PLC
                         ' written after it, so the RunState setter never waits on the database.
                         Dim State As RunStateType, RunT As Long
                         SyncLock RunStateLock
-                            State = RunState
-                            Dim RunTEN As Long = St.ElapsedMilliseconds
-                            RunT = RunTEN - RunStateT
-                            RunStateT = RunTEN
+                            RunT = TakeRunTime(State)
                         End SyncLock
                         Select Case State
                             Case RunStateType.Run_Up_Wait, RunStateType.Run_Down_Wait, RunStateType.Run
