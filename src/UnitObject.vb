@@ -336,7 +336,8 @@ Public NotInheritable Class UnitObject
     Friend Shared Mu(299) As Mutex
     ''' <summary>
     ''' XYC is always zeroed. Slot data is reset only when Num &lt; 0; a non-negative Num clears
-    ''' nothing else. Vacuum valves and cylinders are left as they are.
+    ''' nothing else. Vacuum valves and cylinders are left as they are. The unit is marked for the
+    ''' next Write in either case.
     ''' </summary>
     Public Sub Initialize(Optional Num As Short = -1)
         If Mu(Me.Num) Is Nothing Then
@@ -356,6 +357,7 @@ Public NotInheritable Class UnitObject
                     Next
                 Next
             End If
+            OnUpdate()
         Catch ex As Exception
 
         Finally

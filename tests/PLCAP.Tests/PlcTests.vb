@@ -109,6 +109,16 @@ Public Class PlcTests
             Assert.True(PLC.Runing())
             UnitObject.Read(0)
             Assert.Equal("glue", PLC.UnitObj(0).Remarks)
+            ' Initialize writes the zeroed position even when nothing else on the unit changes.
+            PLC.UnitObj(0).XYC.X = 5
+            PLC.UnitObj(0).Remarks = "glue1"
+            Assert.True(WaitFor(Function() UnitObject.ReadUpdate(0)))
+            UnitObject.Read(0)
+            PLC.UnitObj(0).Initialize()
+            Assert.True(WaitFor(Function() UnitObject.ReadUpdate(0)))
+            PLC.UnitObj(0).XYC.X = 5
+            UnitObject.Read(0)
+            Assert.Equal(0.0, PLC.UnitObj(0).XYC.X)
 
             ' A payload 2 bytes too long for the block behind the 4 bytes of flags and length is
             ' refused and leaves unit 1's flags as they are.
