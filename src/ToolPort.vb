@@ -33,7 +33,7 @@ Public Class ToolPort
     Private ReadOnly MG_D As New List(Of MG_Type)
     Private S As Integer, S1 As Integer
 
-    Private Declare Function SetSystemTime Lib "kernel32" (ByRef lpSystemTime As FSSYSTEMTIME) As Long
+    Private Declare Function SetLocalTime Lib "kernel32" (ByRef lpSystemTime As FSSYSTEMTIME) As Long
 
     Private Declare Function IsNetworkAlive Lib "sensapi.dll" (Optional ByRef connectionDescription As Integer = 0) As Boolean
 
@@ -123,7 +123,7 @@ Public Class ToolPort
                                 SysTime.wMinute = CShort(Val(5))
                                 SysTime.wSecond = CShort(Val(6))
                                 SysTime.wDayofWeek = CShort(Val(7))
-                                SetSystemTime(SysTime)
+                                SetLocalTime(SysTime)
                                 Write_Data("OK" & vbCrLf)
                             Else
                                 Throw New ArgumentException("E1")

@@ -448,9 +448,9 @@ EXPORT uint32_t timeEndPeriod(uint32_t period) { (void)period; return 0; }
 
 /* ---------- system ---------- */
 
-/* BOOL SetSystemTime(const SYSTEMTIME*): the program may not change this machine's clock, so
+/* BOOL SetLocalTime(const SYSTEMTIME*): the program may not change this machine's clock, so
  * this fails (FALSE). src declares the result As Long, hence 64 bits. */
-EXPORT int64_t SetSystemTime(const void *st) { (void)st; return 0; }
+EXPORT int64_t SetLocalTime(const void *st) { (void)st; return 0; }
 
 /* BOOL IsNetworkAlive(LPDWORD flags): reports a LAN connection (NETWORK_ALIVE_LAN = 1). */
 EXPORT int32_t IsNetworkAlive(uint32_t *flags)
